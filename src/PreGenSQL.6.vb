@@ -54,7 +54,7 @@ Partial Public Class PreGenSQL
         '---------------------------------------------------------------------------------
 
         If reportKeyForPrepareData <> "" Then
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, ReportType.SESSION_SUMMARY, "SessionDate", "ShopID", _
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SESSIONSUMMARY, "SessionDate", "ShopID", _
                                          New String() {"Summary_SessionSummary"})
         Else
             If StartDate <> "" Then
@@ -67,7 +67,7 @@ Partial Public Class PreGenSQL
             joinRCTb = " INNER JOIN ReportSummaryForReCreateSummary rc ON rc.ShopID = c.ProductLevelID AND rc.SaleDate = c.SessionDate "
 
             wher = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & _
-            "' AND  rc.ReportTypeID = " & ReportType.SESSION_SUMMARY & " "
+            "' AND  rc.ReportTypeID = " & REPORTTYPE_SESSIONSUMMARY & " "
 
         Else
             joinRCTb = " "
@@ -191,7 +191,7 @@ Partial Public Class PreGenSQL
         If EndDate <> "" Then whScan = whScan & " AND ot.SaleDate <= " & EndDate
 
         If reportKeyForPrepareData <> "" Then
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, ReportType.Sales, "busidate", "storenum", New String() {"Export_Sales_Final"})
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUSHISALEFINAL, "busidate", "storenum", New String() {"Export_Sales_Final"})
         Else
             If StartDate <> "" Then
                 sqlv = "Delete From Export_Sales_Final Where busidate >= " & StartDate & " AND busidate <= " & EndDate
@@ -203,7 +203,7 @@ Partial Public Class PreGenSQL
             joinRCTb = ", ReportSummaryForReCreateSummary rc "
 
             wher = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & _
-            "' AND  rc.ReportTypeID = " & ReportType.Sales & " AND rc.ShopID = ot.ShopID AND rc.SaleDate = ot.SaleDate "
+            "' AND  rc.ReportTypeID = " & REPORTTYPE_SUSHISALEFINAL & " AND rc.ShopID = ot.ShopID AND rc.SaleDate = ot.SaleDate "
 
         Else
             joinRCTb = " "
@@ -249,7 +249,7 @@ Partial Public Class PreGenSQL
         If EndDate <> "" Then whScan = whScan & " AND ot.SaleDate <= " & EndDate
 
         If reportKeyForPrepareData <> "" Then
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, ReportType.Sales, "busidate", "storenum", New String() {"Export_Payment_POS"})
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUSHISALEFINAL, "busidate", "storenum", New String() {"Export_Payment_POS"})
         Else
             If StartDate <> "" Then
                 sqlv = "Delete From Export_Payment_POS Where busidate >= " & StartDate & " AND busidate <= " & EndDate

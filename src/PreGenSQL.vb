@@ -374,7 +374,7 @@ Partial Public Class PreGenSQL
     ''' every table in deleteFromSummaryTable before the data is rebuilt. If nothing is queued,
     ''' nothing is deleted.
     ''' </summary>
-    Private Shared Sub DeleteDataInPreGenSummaryTableFromReportKey(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal reportType As Integer, ByVal saleDateColumnName As String, ByVal shopIDColumnName As String, ByVal deleteFromSummaryTable() As String)
+    Private Shared Sub DeleteDataInPreGenSummaryTableFromReportKey(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal reportType As Integer, ByVal saleDateColumnName As String, ByVal shopIDColumnName As String, ByVal ParamArray deleteFromSummaryTable() As String)
         Dim dtbSaleDateAndShop As DataTable
         Dim strShopIDList As String
 

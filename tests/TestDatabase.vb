@@ -1,0 +1,53 @@
+' Each test works on a database made afresh from stubs/pos-schema.sql and stubs/sample-data.sql on
+' the server named by PREGEN_DB (default: the server that stubs/start-db.sh starts).
+Imports System.IO
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public MustInherit Class TestDatabase
+    Implements IDisposable
+
+    Protected ReadOnly DbUtil As New CDBUtil
+    Protected ReadOnly Cnn As MySqlConnection
+
+    Protected Sub New()
+        Dim server As New MySqlConnectionStringBuilder(If(Environment.GetEnvironmentVariable("PREGEN_DB"),
+            "Server=127.0.0.1;Port=3307;User Id=pregen;Password=pregen;SslMode=Disabled")) With {.Database = ""}
+        Cnn = New MySqlConnection(server.ConnectionString)
+        Cnn.Open()
+        Dim stubs As String = Path.Combine(RepositoryRoot(), "stubs")
+        Run("DROP DATABASE IF EXISTS pregen_test; CREATE DATABASE pregen_test; USE pregen_test; " &
+            File.ReadAllText(Path.Combine(stubs, "pos-schema.sql")) & File.ReadAllText(Path.Combine(stubs, "sample-data.sql")))
+    End Sub
+
+    Private Shared Function RepositoryRoot() As String
+        Dim folder As String = AppContext.BaseDirectory
+        Do Until File.Exists(Path.Combine(folder, "stubs", "pos-schema.sql"))
+            folder = Path.GetDirectoryName(folder.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Return folder
+    End Function
+
+    Protected Sub Run(ByVal sql As String)
+        DbUtil.sqlExecute(sql, Cnn)
+    End Sub
+
+    ''' <summary>The first column of the first row, or Nothing when there is no row.</summary>
+    Protected Function Scalar(ByVal sql As String) As Object
+        Dim dt As DataTable = DbUtil.List(sql, Cnn)
+        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
+    End Function
+
+    Protected Function Row(ByVal sql As String) As DataRow
+        Return DbUtil.List(sql, Cnn).Rows(0)
+    End Function
+
+    Protected Function Count(ByVal table As String, Optional ByVal where As String = "1=1") As Integer
+        Return CInt(Scalar("SELECT COUNT(*) FROM " & table & " WHERE " & where))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Cnn.Dispose()
+    End Sub
+
+End Class
