@@ -242,7 +242,7 @@ Partial Public Class PreGenSQL
         End Try
 
         If reportKeyForPrepareData <> "" Then
-            Dim ss As String() = {"Summary_HourlyReport"}
+            Dim ss As String() = {"Summary_HourlyReport", "Summary_HourlyReport_PaidTime"}
             DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, 5, "SaleDate", "ShopID", ss)
         ElseIf StartDate <> "" Then
             ' delete the existing data of the date range before it is generated again

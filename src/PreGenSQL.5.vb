@@ -302,7 +302,7 @@ Partial Public Class PreGenSQL
              "SUM(VoucherDiscount) AS VoucherDiscount, " & _
              " SUM(OtherPercentDiscount) AS OtherPercentDiscount, SUM(EachProductOtherDiscount) AS EachProductOtherDiscount, " & _
              " SUM(PricePromotionDiscount) AS PricePromotionDiscount " & strExportTableUnionSelectSaleData & _
-             " From Summary_ProductReport a Where 0=0 " & strSaleDateCon & _
+             " From Summary_ProductReport a Where 0=0 " & If(reportKeyForPrepareData <> "", " AND a.SaleDate IN (Select rc.SaleDate From ReportSummaryForReCreateSummary rc Where 1=1 " & strDummyTransTableCon & ")", strSaleDateCon) & _
              " Group By SaleDate, ProductLinkID, TransactionStatusID, OtherFoodName, OrderStatusID, ProductSetType, VATType, VATPercent, DocType, ProductID, " & _
              " ProductCode, ProductName, ProductDeptName, ProductGroupName, ProductGroupCode,ProductDeptCode,GroupOrdering,DeptOrdering,SaleMode, " & _
              " SaleModeName,PositionPrefix,PrefixText"

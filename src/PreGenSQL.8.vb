@@ -82,7 +82,7 @@ Partial Public Class PreGenSQL
 
         If reportKeyForPrepareData <> "" Then
             innerSql = " INNER JOIN ReportSummaryForReCreateSummary rc ON  rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
-            rcTableJoin = " AND rc.ReCreateKey = '" + pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) + "' AND  rc.ReportTypeID = " + CStr(4) + " "
+            rcTableJoin = " AND rc.ReCreateKey = '" + pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) + "' AND  rc.ReportTypeID = " + CStr(REPORTTYPE_STOCKDATA) + " "
 
         Else
             innerSql = " "

@@ -42,6 +42,12 @@ Public MustInherit Class TestDatabase
         Return DbUtil.List(sql, Cnn).Rows(0)
     End Function
 
+    ''' <summary>Every row of the table, one line each, sorted: equal dumps mean equal tables.</summary>
+    Protected Function Dump(ByVal table As String) As String
+        Dim lines = DbUtil.List("SELECT * FROM " & table, Cnn).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray))
+        Return String.Join(vbLf, lines.OrderBy(Function(l) l, StringComparer.Ordinal))
+    End Function
+
     Protected Function Count(ByVal table As String, Optional ByVal where As String = "1=1") As Integer
         Return CInt(Scalar("SELECT COUNT(*) FROM " & table & " WHERE " & where))
     End Function
