@@ -16,6 +16,76 @@ Public Class RebuildByKeyTests
         Return InsertDataToReportSummaryCreateDate(DbUtil, Cnn, reportTypes, shops, startDate, endDate)
     End Function
 
+    Private Function Queued(ByVal key As String) As String
+        Return CStr(Scalar("SELECT GROUP_CONCAT(ReportTypeID, ':', ShopID, ':', SaleDate ORDER BY ReportTypeID, ShopID, SaleDate) " &
+                           "FROM ReportSummaryForReCreateSummary WHERE ReCreateKey = '" & key & "'"))
+    End Function
+
+    Private Sub Register(ByVal ParamArray reportTypes() As Integer)
+        For Each reportType As Integer In reportTypes
+            CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), reportType, "Type" & reportType, "")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub QueuesShopDaysUnderANewKey()
+        Assert.Equal("1:2:2026-12-02,1:3:2026-12-02,9:2:2026-12-02,9:3:2026-12-02", Queued(Queue({1, 9}, {2, 3}, Dec2, Dec2)))
+
+        ' From SessionEndDayDetail, for registered types only; shop "0" or "" is every shop.
+        Register(1, 2)
+        Run("INSERT INTO ReportSummaryCreateDate VALUES (2, 2, '2026-12-01', 1), (2, 3, '2026-12-02', 0)")
+        Assert.Equal("2:2:2026-12-01,2:2:2026-12-02,2:3:2026-12-01,2:3:2026-12-02",
+                     Queued(InsertDataInReportSummaryForReCreateSummary(DbUtil, Cnn, "2,4", "0", "'2026-12-01'", "'2026-12-02'", True)))
+        ' Without recreateAllData a shop-day already marked as ended is skipped.
+        Assert.Equal("2:2:2026-12-02,2:3:2026-12-01,2:3:2026-12-02",
+                     Queued(InsertDataInReportSummaryForReCreateSummary(DbUtil, Cnn, "2", "", "'2026-12-01'", "'2026-12-02'", False)))
+        Assert.Equal("1:3:2026-12-01,2:3:2026-12-01",
+                     Queued(InsertDataInReportSummaryForReCreateSummary(DbUtil, Cnn, "1,2", "3", "'2026-12-01'", "'2026-12-01'", True)))
+    End Sub
+
+    <Fact>
+    Public Sub KeyRebuildRewritesOnlyTheQueuedShopDays()
+        For Each reportType As Integer In {REPORTTYPE_SUMMARYTRAN, REPORTTYPE_SUSHISALEFINAL}
+            PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", reportType, Dec1, Dec2)
+        Next
+        Run("UPDATE OrderTransaction SET NoCustomer = NoCustomer + 10; UPDATE OrderDetail SET Amount = Amount * 10")
+
+        Dim key As String = Queue({REPORTTYPE_SUMMARYTRAN, REPORTTYPE_SUSHISALEFINAL}, {2}, Dec1, Dec1)
+        For Each reportType As Integer In {REPORTTYPE_SUMMARYTRAN, REPORTTYPE_SUSHISALEFINAL}
+            PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, key, reportType, Nothing, Nothing)
+        Next
+
+        ' Shop 2 on 2026-12-01 is rebuilt from the changed rows; shop 3 keeps the old ones.
+        Assert.Equal(23, CInt(Scalar("SELECT TotalCustomer FROM Summary_TranReport WHERE ShopID = 2 AND SaleDate = '2026-12-01' AND TransactionStatusID = 2")))
+        Assert.Equal(3, CInt(Scalar("SELECT TotalCustomer FROM Summary_TranReport WHERE ShopID = 3 AND SaleDate = '2026-12-01'")))
+        Assert.Equal(6, Count("Summary_TranReport"))
+        ' Type 9 deletes by shop code (storenum).
+        Assert.Equal(70D, CDec(Scalar("SELECT SUM(total) FROM Export_Sales_Final WHERE storenum = 'S01' AND busidate = '2026-12-01'")))
+        Assert.Equal(2D, CDec(Scalar("SELECT SUM(total) FROM Export_Sales_Final WHERE storenum = 'S02' AND busidate = '2026-12-01'")))
+        Assert.Equal(8, Count("Export_Sales_Final"))
+        Assert.Equal(6, Count("Export_Payment_POS"))
+    End Sub
+
+    <Fact>
+    Public Sub PrepareGeneratesTheUnmarkedShopDaysOnce()
+        Register(REPORTTYPE_SUMMARYTRAN, REPORTTYPE_PAYMENTDATA)
+        Run("INSERT INTO ReportSummaryCreateDate VALUES (2, 3, '2026-12-01', 1)")
+
+        PrepareSummaryDataForCreateSaleReport(DbUtil, Cnn, 1, "2", "0", "'2026-12-01'", "'2026-12-02'")
+        Assert.Equal(0, Count("Summary_TranReport", "ShopID = 3 AND SaleDate = '2026-12-01'"))
+        Assert.Equal(5, Count("Summary_TranReport"))
+        Assert.Equal(4, Count("ReportSummaryCreateDate", "ReportTypeID = 2"))
+        Assert.Equal(0, Count("ReportSummaryForReCreateSummary"))
+        Dim tran As String = Dump("Summary_TranReport")
+        PrepareSummaryDataForCreateSaleReport(DbUtil, Cnn, 1, "2", "0", "'2026-12-01'", "'2026-12-02'")
+        Assert.Equal(tran, Dump("Summary_TranReport"))
+
+        PreGenSummaryDataProcessForSelectShop(DbUtil, Cnn, 1, "3", "3", "'2026-12-01'", "'2026-12-02'")
+        Assert.Equal("3,3", CStr(Scalar("SELECT GROUP_CONCAT(ShopID) FROM Summary_PaymentReport")))
+        Assert.Equal(2, Count("ReportSummaryCreateDate", "ReportTypeID = 3 AND ShopID = 3"))
+        Assert.Equal(0, Count("ReportSummaryForReCreateSummary"))
+    End Sub
+
     <Fact>
     Public Sub HourlyKeyRebuildClearsBothHourlyTables()
         PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", REPORTTYPE_HOURLYDATA, Dec1, Dec2)
