@@ -21,4 +21,33 @@ Public Class ProductReportTests
         Assert.Equal("S01", CStr(coffee("ShopCode")))
     End Sub
 
+    <Fact>
+    Public Sub SummaryDataNamesBySaleModeLeavesOutSetChoicesAndSumsAllShops()
+        PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", REPORTTYPE_SUMMARYDATA, Dec1, Dec2)
+
+        ' Take Away puts its prefix before the name, Delivery after it.
+        Assert.Equal("TA-Tea", CStr(Scalar("SELECT ProductName FROM Summary_ProductReport WHERE ShopID = 2 AND ProductID = 2")))
+        Assert.Equal("Coffee(D)", CStr(Scalar("SELECT ProductName FROM Summary_ProductReport WHERE ShopID = 3 AND SaleDate = '2026-12-02'")))
+        ' The set's choice (ProductSetType -1) is left out, the set itself (7) is kept.
+        Assert.Equal("4", CStr(Scalar("SELECT GROUP_CONCAT(ProductID) FROM Summary_ProductReport WHERE SaleDate = '2026-12-02' AND ShopID = 2")))
+        ' Both shops' dine-in coffee of 2026-12-01 in one row: 2 + 1 cups, 90 + 50.
+        Dim coffee As DataRow = Row("SELECT Amount, SalePrice FROM Summary_ProductReportAll WHERE SaleDate = '2026-12-01' AND ProductName = 'Coffee'")
+        Assert.Equal({3D, 140D}, {CDec(coffee("Amount")), CDec(coffee("SalePrice"))})
+    End Sub
+
+    <Fact>
+    Public Sub SummaryDataFillsTheBeforeVatColumnsFromTheExportSplitWhenSetTo()
+        CheckAndCreateSummarySettingReportTypeAndReportLog(DbUtil, Cnn)
+        CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), REPORTTYPE_CALCULATESALEDATAFOREXPORT, REPORTTYPE_CALCULATESALEDATAFOREXPORT_NAME, "")
+        Run("INSERT INTO ProgramPropertyValue VALUES (9, 1, 5, '1')")
+
+        PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", REPORTTYPE_SUMMARYDATA, Dec1, Dec2)
+
+        ' Two coffees sold for 90 at 7 % VAT; the lunch set carries the service charge 10 + 0.70.
+        Dim coffee As DataRow = Row("SELECT Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT FROM Summary_ProductReport WHERE ShopID = 2 AND SaleDate = '2026-12-01' AND ProductID = 1")
+        Assert.Equal({84.1121D, 5.8879D, 9.3458D}, {CDec(coffee(0)), CDec(coffee(1)), CDec(coffee(2))})
+        Dim lunch As DataRow = Row("SELECT Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT FROM Summary_ProductReportAll WHERE ProductID = 4")
+        Assert.Equal({10D, 0.7D}, {CDec(lunch(0)), CDec(lunch(1))})
+    End Sub
+
 End Class
