@@ -18,7 +18,7 @@ Public Class RebuildByKeyTests
 
     Private Function Queued(ByVal key As String) As String
         Return CStr(Scalar("SELECT GROUP_CONCAT(ReportTypeID, ':', ShopID, ':', SaleDate ORDER BY ReportTypeID, ShopID, SaleDate) " &
-                           "FROM ReportSummaryForReCreateSummary WHERE ReCreateKey = '" & key & "'"))
+                           "FROM ReportSummaryForReCreateSummary WHERE ReCreateKey = @p0", key))
     End Function
 
     Private Sub Register(ByVal ParamArray reportTypes() As Integer)

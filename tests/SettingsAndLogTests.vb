@@ -5,7 +5,7 @@ Public Class SettingsAndLogTests
     Inherits TestDatabase
 
     Private Function Column(ByVal table As String, ByVal field As String) As Integer
-        Return Count("information_schema.COLUMNS", "TABLE_SCHEMA = DATABASE() AND TABLE_NAME = '" & table & "' AND COLUMN_NAME = '" & field & "'")
+        Return CInt(Scalar("SELECT COUNT(*) FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = @p0 AND COLUMN_NAME = @p1", table, field))
     End Function
 
     <Fact>
@@ -56,15 +56,15 @@ Public Class SettingsAndLogTests
         Dim first As Integer = InsertNewReportBatchLog(DbUtil, Cnn, "'2026-12-15 08:00:00'")
         Dim batchID As Integer = InsertNewReportBatchLog(DbUtil, Cnn, "'2026-12-15 08:30:00'")
         Assert.Equal(first + 1, batchID)
-        Assert.Equal(1, CInt(Scalar("SELECT Status FROM ReportBatchLog WHERE BatchID = " & batchID)))
+        Assert.Equal(1, CInt(Scalar("SELECT Status FROM ReportBatchLog WHERE BatchID = @p0", batchID)))
 
         InsertNewReportBatchShop(DbUtil, Cnn, batchID, "2,3,99")
-        Assert.Equal("2,3", CStr(Scalar("SELECT GROUP_CONCAT(ShopID ORDER BY ShopID) FROM ReportBatchShop WHERE BatchID = " & batchID)))
+        Assert.Equal("2,3", CStr(Scalar("SELECT GROUP_CONCAT(ShopID ORDER BY ShopID) FROM ReportBatchShop WHERE BatchID = @p0", batchID)))
         InsertNewReportBatchShop(DbUtil, Cnn, batchID, "3")
-        Assert.Equal("3", CStr(Scalar("SELECT GROUP_CONCAT(ShopID) FROM ReportBatchShop WHERE BatchID = " & batchID)))
+        Assert.Equal("3", CStr(Scalar("SELECT GROUP_CONCAT(ShopID) FROM ReportBatchShop WHERE BatchID = @p0", batchID)))
 
         UpdateSuccessReportBatchLog(DbUtil, Cnn, batchID, "'2026-12-15 09:00:00'")
-        Dim batch As DataRow = Row("SELECT Status, EndTime FROM ReportBatchLog WHERE BatchID = " & batchID)
+        Dim batch As DataRow = Row("SELECT Status, EndTime FROM ReportBatchLog WHERE BatchID = @p0", batchID)
         Assert.Equal(2, CInt(batch("Status")))
         Assert.Equal(New Date(2026, 12, 15, 9, 0, 0), CDate(batch("EndTime")))
     End Sub

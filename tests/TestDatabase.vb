@@ -32,14 +32,28 @@ Public MustInherit Class TestDatabase
         DbUtil.sqlExecute(sql, Cnn)
     End Sub
 
-    ''' <summary>The first column of the first row, or Nothing when there is no row.</summary>
-    Protected Function Scalar(ByVal sql As String) As Object
-        Dim dt As DataTable = DbUtil.List(sql, Cnn)
-        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0))
+    ''' <summary>The SQL with its values bound to @p0, @p1, ...</summary>
+    Private Function Command(ByVal sql As String, ByVal values() As Object) As MySqlCommand
+        Dim cmd As New MySqlCommand(sql, Cnn)
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, values(i))
+        Next
+        Return cmd
     End Function
 
-    Protected Function Row(ByVal sql As String) As DataRow
-        Return DbUtil.List(sql, Cnn).Rows(0)
+    ''' <summary>The first column of the first row, or Nothing when there is no row.</summary>
+    Protected Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Object
+        Using cmd As MySqlCommand = Command(sql, values)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Protected Function Row(ByVal sql As String, ByVal ParamArray values() As Object) As DataRow
+        Dim dt As New DataTable
+        Using cmd As MySqlCommand = Command(sql, values), reader As MySqlDataReader = cmd.ExecuteReader()
+            dt.Load(reader)
+        End Using
+        Return dt.Rows(0)
     End Function
 
     ''' <summary>Every row of the table, one line each, sorted: equal dumps mean equal tables.</summary>
