@@ -38,7 +38,7 @@ Public Class ProductReportTests
     <Fact>
     Public Sub SummaryDataFillsTheBeforeVatColumnsFromTheExportSplitWhenSetTo()
         CheckAndCreateSummarySettingReportTypeAndReportLog(DbUtil, Cnn)
-        CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), REPORTTYPE_CALCULATESALEDATAFOREXPORT, REPORTTYPE_CALCULATESALEDATAFOREXPORT_NAME, "")
+        Register(REPORTTYPE_CALCULATESALEDATAFOREXPORT)
         Run("INSERT INTO ProgramPropertyValue VALUES (9, 1, 5, '1')")
 
         PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", REPORTTYPE_SUMMARYDATA, Dec1, Dec2)

@@ -21,12 +21,6 @@ Public Class RebuildByKeyTests
                            "FROM ReportSummaryForReCreateSummary WHERE ReCreateKey = @p0", key))
     End Function
 
-    Private Sub Register(ByVal ParamArray reportTypes() As Integer)
-        For Each reportType As Integer In reportTypes
-            CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), reportType, "Type" & reportType, "")
-        Next
-    End Sub
-
     <Fact>
     Public Sub QueuesShopDaysUnderANewKey()
         Assert.Equal("1:2:2026-12-02,1:3:2026-12-02,9:2:2026-12-02,9:3:2026-12-02", Queued(Queue({1, 9}, {2, 3}, Dec2, Dec2)))

@@ -26,9 +26,7 @@ Public Class SettingsAndLogTests
     <Fact>
     Public Sub RegistryAddsNewTypesOnlyAndSwitchesAListOfTypes()
         CheckAndCreateSummarySettingReportTypeAndReportLog(DbUtil, Cnn)
-        For Each reportType As Integer In {5, 3, 1}
-            CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), reportType, "Type" & reportType, "")
-        Next
+        Register(5, 3, 1)
         CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), 1, "Renamed", "")
         UpdateIsGenDataForReportSummaryReportType(DbUtil, Cnn, 1, "1,3")
 
@@ -101,7 +99,7 @@ Public Class SettingsAndLogTests
     <Fact>
     Public Sub PrepareRecordsAFailingGeneratorWithoutThrowing()
         CheckAndCreateSummarySettingReportTypeAndReportLog(DbUtil, Cnn)
-        CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), REPORTTYPE_PAYMENTDATA, REPORTTYPE_PAYMENTDATA_NAME, "")
+        Register(REPORTTYPE_PAYMENTDATA)
         Run("DROP TABLE PayType")
 
         PrepareSummaryDataForCreateSaleReport(DbUtil, Cnn, 1, "3", "0", "'2026-12-01'", "'2026-12-02'")
@@ -113,7 +111,7 @@ Public Class SettingsAndLogTests
     <Fact>
     Public Sub PrepareDoesNothingWithoutTheCreatedDateTable()
         CheckAndCreateSummarySettingReportTypeAndReportLog(DbUtil, Cnn)
-        CheckAndInsertSummaryReportType(DbUtil, Cnn, ListReportSummaryReportType(DbUtil, Cnn), REPORTTYPE_SUMMARYTRAN, REPORTTYPE_SUMMARYTRAN_NAME, "")
+        Register(REPORTTYPE_SUMMARYTRAN)
         Run("DROP TABLE ReportSummaryCreateDate")
 
         PrepareSummaryDataForCreateSaleReport(DbUtil, Cnn, 1, "2", "0", "'2026-12-01'", "'2026-12-02'")

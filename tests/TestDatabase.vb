@@ -28,6 +28,13 @@ Public MustInherit Class TestDatabase
         Return folder
     End Function
 
+    ''' <summary>Registers the report types, named "Type" and their number.</summary>
+    Protected Sub Register(ByVal ParamArray reportTypes() As Integer)
+        For Each reportType As Integer In reportTypes
+            PreGenDataSQL.PreGenSQL.CheckAndInsertSummaryReportType(DbUtil, Cnn, PreGenDataSQL.PreGenSQL.ListReportSummaryReportType(DbUtil, Cnn), reportType, "Type" & reportType, "")
+        Next
+    End Sub
+
     Protected Sub Run(ByVal sql As String)
         DbUtil.sqlExecute(sql, Cnn)
     End Sub
