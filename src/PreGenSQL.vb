@@ -380,13 +380,13 @@ Partial Public Class PreGenSQL
 
         Select Case reportType
             Case REPORTTYPE_SUSHISALEFINAL
-                ' This type deletes by quoted ProductLevelCode values, such as 'A1','B2'.
-                ' Every other type deletes by numeric shop IDs, such as 3,7.
-                Dim strSQL As String = "Select SaleDate, Group_Concat('''', pl.ProductLevelCode, '''') as DelShopID From ReportSummaryForReCreateSummary r, ProductLevel pl Where r.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) _
+                ' This type deletes its rows by quoted ProductLevelCode values, such as 'A1','B2'.
+                ' Every other type, and the created-date marks of all, delete by numeric shop IDs, such as 3,7.
+                Dim strSQL As String = "Select SaleDate, Group_Concat('''', pl.ProductLevelCode, '''') as DelShopID, Group_Concat(Convert(r.ShopID, char(10))) as MarkShopID From ReportSummaryForReCreateSummary r, ProductLevel pl Where r.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) _
                     & "' AND r.ReportTypeID = " & reportType & " AND  r.ShopID = pl.ProductLevelID Group By SaleDate "
                 dtbSaleDateAndShop = dbUtil.List(strSQL, objCnn)
             Case Else
-                Dim strSQL As String = "Select SaleDate, Group_Concat(Convert(ShopID, char(10))) as DelShopID From ReportSummaryForReCreateSummary Where ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) _
+                Dim strSQL As String = "Select SaleDate, Group_Concat(Convert(ShopID, char(10))) as DelShopID, Group_Concat(Convert(ShopID, char(10))) as MarkShopID From ReportSummaryForReCreateSummary Where ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) _
                      & "' AND ReportTypeID = " & reportType & " Group By SaleDate "
 
                 dtbSaleDateAndShop = dbUtil.List(strSQL, objCnn)
@@ -408,7 +408,7 @@ Partial Public Class PreGenSQL
             ' Clearing the created-date marks after the rows are deleted means these shop
             ' dates show as not generated until they are rebuilt.
             Dim strSQL1 As String = "Delete From ReportSummaryCreateDate Where ReportTypeID = " & reportType & " AND SaleDate = " & FormatDateForMySQL(CDate(dtbSaleDateAndShop.Rows(i)("SaleDate"))) & " AND " _
-                & " ShopID IN (" & dtbSaleDateAndShop.Rows(i)("DelShopID") & ") "
+                & " ShopID IN (" & dtbSaleDateAndShop.Rows(i)("MarkShopID") & ") "
             dbUtil.sqlExecute(strSQL1, objCnn)
         Next
     End Sub

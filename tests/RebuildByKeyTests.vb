@@ -81,6 +81,20 @@ Public Class RebuildByKeyTests
     End Sub
 
     <Fact>
+    Public Sub Type9KeyRebuildRemarksOnlyItsShopDay()
+        Register(REPORTTYPE_SUSHISALEFINAL)
+        PrepareSummaryDataForCreateSaleReport(DbUtil, Cnn, 1, "9", "0", "'2026-12-01'", "'2026-12-02'")
+        ' Shop 3 ends its open day, and its code is now the text of shop 2's id.
+        Run("UPDATE SessionEndDayDetail SET IsEndDay = 1 WHERE ProductLevelID = 3; UPDATE ProductLevel SET ProductLevelCode = '2' WHERE ProductLevelID = 3")
+
+        PrepareSummaryDataForCreateSaleReport(DbUtil, Cnn, 1, "9", "0", "'2026-12-01'", "'2026-12-02'")
+        Assert.Equal("2:2026-12-01:1,2:2026-12-02:1,3:2026-12-01:1,3:2026-12-02:1",
+                     CStr(Scalar("SELECT GROUP_CONCAT(ShopID, ':', SaleDate, ':', IsEndDay ORDER BY ShopID, SaleDate) FROM ReportSummaryCreateDate")))
+        InsertDataInReportSummaryForReCreateSummary(DbUtil, Cnn, "9", "0", "'2026-12-01'", "'2026-12-02'", False)
+        Assert.Equal(0, Count("ReportSummaryForReCreateSummary"))
+    End Sub
+
+    <Fact>
     Public Sub HourlyKeyRebuildClearsBothHourlyTables()
         PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", REPORTTYPE_HOURLYDATA, Dec1, Dec2)
         Dim openTime As String = Dump("Summary_HourlyReport")
