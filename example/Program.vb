@@ -22,14 +22,14 @@ Module Program
         {REPORTTYPE_PRODUCTINFLEXIBLEPRODUCT, REPORTTYPE_PRODUCTINFLEXIBLEPRODUCT_NAME}}
 
     Function Main(ByVal args As String()) As Integer
-        If args.Length < 3 Then
+        Dim generate As IEnumerable(Of Integer) = ReportTypes.Keys
+        If args.Length > 3 Then generate = args(3).Split(","c).Select(AddressOf Integer.Parse)
+        If args.Length < 3 OrElse Not generate.All(AddressOf ReportTypes.ContainsKey) Then
             Console.Error.WriteLine("Usage: Example <connection string> <start yyyy-MM-dd> <end yyyy-MM-dd> [report types, e.g. 1,5,12]")
             Return 2
         End If
         Dim startDate As Date = Date.ParseExact(args(1), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
         Dim endDate As Date = Date.ParseExact(args(2), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
-        Dim generate As IEnumerable(Of Integer) = ReportTypes.Keys
-        If args.Length > 3 Then generate = args(3).Split(","c).Select(AddressOf Integer.Parse)
 
         Dim dbUtil As New CDBUtil
         Dim failed As Integer = 0
