@@ -181,13 +181,13 @@ Partial Public Class PreGenSQL
         Dim val As Integer = 1
         Dim SqlStr, whereStr, reCreateJoinStr As String
         Dim dt As DataTable
-        ' The work table name gets a suffix formatted from Now. It is dropped first in case a
-        ' table with that name is left over.
+        ' The work table is a temporary table, so it belongs to this connection alone and runs
+        ' started at the same time on other connections cannot drop or refill it.
         Dim tempTableSaleDetail As String = "SummaryFromOrderDiscountDetail" & Format(Now, "DDmmyyyyHHMMSS")
         'Create table
-        SqlStr = "Drop Table If Exists " & tempTableSaleDetail
+        SqlStr = "Drop Temporary Table If Exists " & tempTableSaleDetail
         dbutil.sqlExecute(SqlStr, objCnn)
-        SqlStr = "Create Table If Not Exists " & tempTableSaleDetail & " (TransactionID int, ComputerID int, TotalAmount decimal(18,4), " & _
+        SqlStr = "Create Temporary Table If Not Exists " & tempTableSaleDetail & " (TransactionID int, ComputerID int, TotalAmount decimal(18,4), " & _
                 "TotalRetailPrice decimal(18,4), TotalDiscount decimal(18,4), SalePrice decimal(18,4)) ENGINE = InnoDB "
         dbutil.sqlExecute(SqlStr, objCnn)
         ' This index serves the receipt join in the second insert.
@@ -282,7 +282,7 @@ Partial Public Class PreGenSQL
         dbutil.sqlExecute(SqlStr, objCnn)
 
         'Drop temp table
-        SqlStr = "Drop Table If Exists " & tempTableSaleDetail
+        SqlStr = "Drop Temporary Table If Exists " & tempTableSaleDetail
         dbutil.sqlExecute(SqlStr, objCnn)
 
         Return True

@@ -70,10 +70,10 @@ Partial Public Class PreGenSQL
 
         Dim strOrderTable As String
         strOrderTable = "PromotionDiscountSummaryByOrder" & Format(Now, "ddMMyyyHHmm")
-        dbUtil.sqlExecute("Drop TABLE if exists " & strOrderTable, objCnn)
+        dbUtil.sqlExecute("Drop Temporary TABLE if exists " & strOrderTable, objCnn)
 
-        ' 1. Take data from order and transfer 2 PreGenTable
-        strSQL = "create table if not exists " & strOrderTable & _
+        ' 1. Take data from order and transfer 2 PreGenTable, a temporary table of this connection alone
+        strSQL = "create temporary table if not exists " & strOrderTable & _
                         "(ShopID int, SaleDate datetime, " & _
                         "PriceGroupID int, ProductID int, Amount decimal(18,4), PricePerUnit decimal(18,4), " & _
                         "DiscountPrice decimal(18,4), TransactionID int NOT NULL, ComputerID int NOT NULL, " & _
@@ -134,7 +134,7 @@ Partial Public Class PreGenSQL
                 " Group By a.ShopID,a.SaleDate,b.PromotionPriceID,b.ProductID,p.ProductCode,p.ProductName,b.RetailPrice,b.ProductSetType "
 
         dbUtil.sqlExecute(strInsert & strSQL, objCnn)
-        dbUtil.sqlExecute("Drop TABLE if exists " & strOrderTable, objCnn)
+        dbUtil.sqlExecute("Drop Temporary TABLE if exists " & strOrderTable, objCnn)
 
         Return True
 

@@ -135,6 +135,20 @@ Public Class ReportGeneratorTests
         Dim lunch As DataRow = Row("SELECT SalePrice, TotalPay, TotalReceipt FROM Summary_SaleSummaryFromOrderDetail WHERE ShopID = 2 AND SaleDate = '2026-12-02'")
         Assert.Equal({130.7D, 130.7D, 1D}, {CDec(lunch("SalePrice")), CDec(lunch("TotalPay")), CDec(lunch("TotalReceipt"))})
         Assert.Equal(15D, Value("SELECT TotalDiscount FROM Summary_SaleSummaryFromOrderDetail WHERE ShopID = 3 AND SaleDate = '2026-12-02'"))
+
+        ' Two stations summarising a day each at the same moment keep their work apart.
+        Dim summary As String = Dump("Summary_SaleSummaryFromOrderDetail")
+        For attempt As Integer = 1 To 5
+            Dim start As New Threading.Barrier(2)
+            Task.WaitAll({"'2026-12-01'", "'2026-12-02'"}.Select(Function(day) Task.Run(
+                Sub()
+                    Using station As MySqlConnection = OpenConnection()
+                        start.SignalAndWait()
+                        GenSummary_SaleSummaryFromOrderDetail(DbUtil, station, "", day, day)
+                    End Using
+                End Sub)).ToArray())
+            Assert.Equal(summary, Dump("Summary_SaleSummaryFromOrderDetail"))
+        Next
     End Sub
 
     <Fact>

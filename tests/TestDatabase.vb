@@ -9,10 +9,12 @@ Public MustInherit Class TestDatabase
 
     Protected ReadOnly DbUtil As New CDBUtil
     Protected ReadOnly Cnn As MySqlConnection
+    Private ReadOnly TestDb As MySqlConnectionStringBuilder
 
     Protected Sub New()
         Dim server As New MySqlConnectionStringBuilder(If(Environment.GetEnvironmentVariable("PREGEN_DB"),
             "Server=127.0.0.1;Port=3307;User Id=pregen;Password=pregen;SslMode=Disabled")) With {.Database = ""}
+        TestDb = New MySqlConnectionStringBuilder(server.ConnectionString) With {.Database = "pregen_test"}
         Cnn = New MySqlConnection(server.ConnectionString)
         Cnn.Open()
         Dim stubs As String = Path.Combine(RepositoryRoot(), "stubs")
@@ -34,6 +36,13 @@ Public MustInherit Class TestDatabase
             PreGenDataSQL.PreGenSQL.CheckAndInsertSummaryReportType(DbUtil, Cnn, PreGenDataSQL.PreGenSQL.ListReportSummaryReportType(DbUtil, Cnn), reportType, "Type" & reportType, "")
         Next
     End Sub
+
+    ''' <summary>A connection of its own to the test database, as another station opens it.</summary>
+    Protected Function OpenConnection() As MySqlConnection
+        Dim other As New MySqlConnection(TestDb.ConnectionString)
+        other.Open()
+        Return other
+    End Function
 
     Protected Sub Run(ByVal sql As String)
         DbUtil.sqlExecute(sql, Cnn)
