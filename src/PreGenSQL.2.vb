@@ -123,6 +123,7 @@ Partial Public Class PreGenSQL
                 "inner join Products p ON b.ProductID=p.ProductID " & _
                 "Where b.OrderStatusID=5 AND a.TransactionStatusID=2 AND a.ReceiptID>0 AND b.PromotionNPriceID<>0 " & strWhereRecreate & _
                 " Group By a.ShopID,a.SaleDate,b.PromotionNPriceID,b.ProductID,p.ProductCode,p.ProductName,b.RetailPrice,b.ProductSetType "
+        dbUtil.sqlExecute(strInsert & strSQL, objCnn)
 
         strSQL = "select a.ShopID,a.SaleDate,b.PromotionPriceID As PriceGroupID,b.ProductID,p.ProductCode,p.ProductName,SUM(b.Amount),b.RetailPrice, " & _
                 " SUM(c.TotalRetailPrice-c.SalePrice),0 As TotalCoupon,b.ProductSetType From ordertransaction a " & strJoin & _

@@ -52,10 +52,13 @@ Public Class ReportGeneratorTests
 
     <Fact>
     Public Sub SummaryPromotionCountsTheVouchersOfThePromotion()
+        ' The delivery coffees of shop 3 go at the promotion's N price.
+        Run("UPDATE OrderDetail SET OrderStatusID = 5, PromotionNPriceID = 10 WHERE TransactionID = 2 AND ComputerID = 2")
         Generate(REPORTTYPE_SUMMARYPROMOTION)
         Dim voucher As DataRow = Row("SELECT Amount, Discount, ProductCode FROM Summary_PromotionDiscountSummary WHERE ShopID = 2 AND PromotionID = 10 AND TotalCoupon = 1")
         Assert.Equal({1D, 10D}, {CDec(voucher("Amount")), CDec(voucher("Discount"))})
         Assert.Equal("T01", CStr(voucher("ProductCode")))
+        Assert.Equal("C01:3:15", CStr(Scalar("SELECT GROUP_CONCAT(ProductCode, ':', ROUND(Amount), ':', ROUND(Discount)) FROM Summary_PromotionDiscountSummary WHERE ShopID = 3 AND PromotionID = 10")))
     End Sub
 
     <Fact>
