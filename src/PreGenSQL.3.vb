@@ -42,13 +42,12 @@ Partial Public Class PreGenSQL
             If UCase(tb.Rows(0)("Engine")) <> "INNODB" Then
                 ' Convert to INNODB
                 dbUtil.sqlExecute("ALTER Table " & reportTableName & " Engine = 'INNODB'", objCnn)
-            Else
-                sql = "SHOW FIELDS From " & reportTableName & " Where Field = 'TransactionStatusID'"
-                tb = dbUtil.List(sql, objCnn)
-                If tb.Rows.Count = 0 Then
-                    dbUtil.sqlExecute("ALTER Table " & reportTableName & " ADD TransactionStatusID int NOT NULL DEFAULT '0'", objCnn)
-                    dbUtil.sqlExecute("Update " & reportTableName & " Set TransactionStatusID = 2 Where TransactionStatusID = 0", objCnn)
-                End If
+            End If
+            sql = "SHOW FIELDS From " & reportTableName & " Where Field = 'TransactionStatusID'"
+            tb = dbUtil.List(sql, objCnn)
+            If tb.Rows.Count = 0 Then
+                dbUtil.sqlExecute("ALTER Table " & reportTableName & " ADD TransactionStatusID int NOT NULL DEFAULT '0'", objCnn)
+                dbUtil.sqlExecute("Update " & reportTableName & " Set TransactionStatusID = 2 Where TransactionStatusID = 0", objCnn)
             End If
         End If
         Try

@@ -39,6 +39,12 @@ Public Class ReportGeneratorTests
         Generate(REPORTTYPE_PROMOTIONDATA)
         Assert.Equal(10D, Value("SELECT TotalDiscount FROM Summary_PromotionReport WHERE ShopID = 2 AND PromotionName = 'Happy Hour'"))
         Assert.Equal(5D, Value("SELECT TotalDiscount FROM Summary_PromotionReport WHERE ShopID = 3 AND PromotionID = 99 AND PromotionName = 'Other Discount'"))
+
+        ' A MyISAM table from before TransactionStatusID is converted and gains the column.
+        Run("DROP TABLE Summary_PromotionReport; CREATE TABLE Summary_PromotionReport(ShopID int, SaleDate datetime, PromotionID int, PromotionName varchar(100), " &
+            "TotalDiscount decimal(18,4), PriceAfterDiscount decimal(18,4), TotalBill int) ENGINE = MyISAM")
+        Generate(REPORTTYPE_PROMOTIONDATA)
+        Assert.Equal(10D, Value("SELECT TotalDiscount FROM Summary_PromotionReport WHERE ShopID = 2 AND TransactionStatusID = 2"))
     End Sub
 
     <Fact>
