@@ -158,7 +158,6 @@ Partial Public Class PreGenSQL
             SaleTransactionExportFieldName = ""
         End If
 
-        ReceiptProductRetailPriceStr = "a.ReceiptProductRetailPrice-a.ReceiptDiscount"
         sqlStr = "insert into Summary_TranReport(ShopID, ShopCode, ShopName, ShopOrdering, SaleDate, DocType, TransactionStatusID, TotalBill, TotalCustomer, TransactionVATAble, TransactionVAT" & _
                  ", TransactionExcludeVAT, ServiceCharge, ServiceChargeVAT, ReceiptTotalAmount" & _
                  ", TotalDiscount, SalePrice, TotalRetailPrice" & OtherIncomeStr & ", TransactionExemptVAT" & SaleTransactionExportLine & ") " & _

@@ -22,6 +22,11 @@ Public Class ReportGeneratorTests
         Assert.Equal({2D, 3D, 200D}, {CDec(paid("TotalBill")), CDec(paid("TotalCustomer")), CDec(paid("SalePrice"))})
         Assert.Equal("S01", CStr(paid("ShopCode")))
         Assert.Equal(50D, Value("SELECT SalePrice FROM Summary_TranReport WHERE ShopID = 2 AND TransactionStatusID = 4"))
+
+        ' Without ReceiptProductRetailPrice the sale price comes from the receipt's sale price.
+        Run("ALTER TABLE OrderTransaction DROP ReceiptProductRetailPrice")
+        Generate(REPORTTYPE_SUMMARYTRAN)
+        Assert.Equal(200D, Value("SELECT SalePrice FROM Summary_TranReport WHERE ShopID = 2 AND SaleDate = '2026-12-01' AND TransactionStatusID = 2"))
     End Sub
 
     <Fact>
