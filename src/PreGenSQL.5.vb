@@ -166,6 +166,7 @@ Partial Public Class PreGenSQL
         isFieldExists = IsFieldNameExist(dbUtil, objCnn, "Summary_ProductReportAll", "VATPercent")
         If isFieldExists = False Then
             dbUtil.sqlExecute("ALTER Table Summary_ProductReportAll ADD VATPercent decimal(10,2) NOT NULL DEFAULT '0' After VATType", objCnn)
+            sql = "UPDATE Summary_ProductReportAll s, CompanyProfile c SET s.VATPercent = c.CompanyVAT WHERE s.VATPercent = 0;"
             dbUtil.sqlExecute(sql, objCnn)
         End If
 

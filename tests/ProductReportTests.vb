@@ -33,6 +33,11 @@ Public Class ProductReportTests
         ' Both shops' dine-in coffee of 2026-12-01 in one row: 2 + 1 cups, 90 + 50.
         Dim coffee As DataRow = Row("SELECT Amount, SalePrice FROM Summary_ProductReportAll WHERE SaleDate = '2026-12-01' AND ProductName = 'Coffee'")
         Assert.Equal({3D, 140D}, {CDec(coffee("Amount")), CDec(coffee("SalePrice"))})
+
+        ' Rows from before VATPercent get the company's VAT when the column is added.
+        Run("ALTER TABLE Summary_ProductReportAll DROP VATPercent")
+        PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", REPORTTYPE_SUMMARYDATA, Dec2, Dec2)
+        Assert.Equal(7D, CDec(Scalar("SELECT VATPercent FROM Summary_ProductReportAll WHERE SaleDate = '2026-12-01' AND ProductName = 'Coffee'")))
     End Sub
 
     <Fact>
