@@ -247,6 +247,7 @@ Partial Public Class PreGenSQL
 
         If StartDate <> "" Then whScan = whScan & " AND ot.SaleDate >= " & StartDate
         If EndDate <> "" Then whScan = whScan & " AND ot.SaleDate <= " & EndDate
+        If reportKeyForPrepareData = "" Then wher = " " & whScan
 
         If reportKeyForPrepareData <> "" Then
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUSHISALEFINAL, "busidate", "storenum", New String() {"Export_Payment_POS"})

@@ -97,6 +97,12 @@ Public Class ReportGeneratorTests
         Assert.Equal({4D, 320D}, {CDec(cake("total")), CDec(cake("PriceAfterDiscount"))})
         Assert.Equal(10D, Value("SELECT Discount FROM Export_Sales_Final WHERE storenum = 'S01' AND sales_type_seq = 2"))
         Assert.Equal("CASH 170,VISA 30", CStr(Scalar("SELECT GROUP_CONCAT(Name, ' ', ROUND(total) ORDER BY Name) FROM Export_Payment_POS WHERE storenum = 'S01' AND busidate = '2026-12-01'")))
+
+        ' A payment table made afresh beside the existing sales table takes every day.
+        Dim payments As String = Dump("Export_Payment_POS")
+        Run("DROP TABLE Export_Payment_POS")
+        PreGenSummaryDataProcessToDatabase(DbUtil, Cnn, "", REPORTTYPE_SUSHISALEFINAL, New Date(2026, 12, 2), New Date(2026, 12, 2))
+        Assert.Equal(payments, Dump("Export_Payment_POS"))
     End Sub
 
     <Fact>
