@@ -45,7 +45,7 @@ Partial Public Class PreGenSQL
                      "ENGINE = InnoDB "
             dbutil.sqlExecute(SqlStr, objCnn)
             ' A newly created table is empty, so the date range is dropped. The copy below then
-            ' takes every date unless a report key limits it, and the range delete is skipped.
+            ' takes every date unless a report key limits it.
             StartDate = "" : EndDate = ""
         End If
         'check if field exist or not
@@ -88,13 +88,10 @@ Partial Public Class PreGenSQL
             ' columns instead of by date range.
             DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_PRODUCTREPORT_SALENONSALE, ProductReportSale_SaleDate, ProductReportSale_ShopID, tableNameArray)
         Else
-            ' Only StartDate is tested, so EndDate must also be non-empty whenever StartDate is
-            ' set, or the statement will not parse.
-            If StartDate <> "" Then
-                SqlStr = "Delete From Summary_ProductReport_CombineSaleNonSale " & _
-                         "Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbutil.sqlExecute(SqlStr, objCnn)
-            End If
+            ' The delete takes the range of the copy below, either bound open.
+            SqlStr = "Delete a From Summary_ProductReport_CombineSaleNonSale a " & _
+                     "Where 0=0 " & whereStr
+            dbutil.sqlExecute(SqlStr, objCnn)
         End If
 
         If reportKeyForPrepareData <> "" Then
@@ -226,11 +223,9 @@ Partial Public Class PreGenSQL
 
             DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_SALESUMMARYFROMORDERDETAIL, SaleSummary_SaleDate, SaleSummary_ShopID, tableNameArray)
         Else
-            If StartDate <> "" Then
-                SqlStr = "Delete From Summary_SaleSummaryFromOrderDetail " & _
-                         "Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbutil.sqlExecute(SqlStr, objCnn)
-            End If
+            SqlStr = "Delete ot From Summary_SaleSummaryFromOrderDetail ot " & _
+                     "Where 0=0 " & whereCondition
+            dbutil.sqlExecute(SqlStr, objCnn)
         End If
 
         If reportKeyForPrepareData <> "" Then
@@ -359,17 +354,15 @@ Partial Public Class PreGenSQL
             tableNameArray(2) = "Summary_FlexibleProductDetail"
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_PRODUCTINFLEXIBLEPRODUCT, ProductSummary_SaleDate, ProductSummary_ShopID, tableNameArray)
         Else
-            If StartDate <> "" Then
-                SqlStr = "Delete From Summary_FlexibleOrderDetail " & _
-                         "Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(SqlStr, objCnn)
-                SqlStr = "Delete From Summary_ProductInFlexible " & _
-                         "Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(SqlStr, objCnn)
-                SqlStr = "Delete From Summary_FlexibleProductDetail " & _
-                         "Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(SqlStr, objCnn)
-            End If
+            SqlStr = "Delete ot From Summary_FlexibleOrderDetail ot " & _
+                     "Where 0=0 " & ConditionStr
+            dbUtil.sqlExecute(SqlStr, objCnn)
+            SqlStr = "Delete ot From Summary_ProductInFlexible ot " & _
+                     "Where 0=0 " & ConditionStr
+            dbUtil.sqlExecute(SqlStr, objCnn)
+            SqlStr = "Delete ot From Summary_FlexibleProductDetail ot " & _
+                     "Where 0=0 " & ConditionStr
+            dbUtil.sqlExecute(SqlStr, objCnn)
         End If
         ' The same join string is reused with ot bound to OrderTransaction in the first insert and
         ' to Summary_FlexibleOrderDetail in the later ones, so both tables need the ShopID and

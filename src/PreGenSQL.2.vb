@@ -52,8 +52,8 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             Dim ss As String() = {"Summary_PromotionDiscountSummary"}
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, 6, "SaleDate", "ShopID", ss)
-        ElseIf StartDate <> "" Then
-            strSQL = "Delete From Summary_PromotionDiscountSummary Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
+        Else
+            strSQL = "Delete a From Summary_PromotionDiscountSummary a Where 0=0 " & strWhere
             dbUtil.sqlExecute(strSQL, objCnn)
         End If
         Dim strJoin As String
@@ -245,11 +245,11 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             Dim ss As String() = {"Summary_HourlyReport", "Summary_HourlyReport_PaidTime"}
             DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, 5, "SaleDate", "ShopID", ss)
-        ElseIf StartDate <> "" Then
+        Else
             ' delete the existing data of the date range before it is generated again
-            strSQL = "Delete From Summary_HourlyReport Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
+            strSQL = "Delete a From Summary_HourlyReport a Where 0=0 " & strWhere
             dbutil.sqlExecute(strSQL, objCnn)
-            strSQL = "Delete From Summary_HourlyReport_PaidTime Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
+            strSQL = "Delete a From Summary_HourlyReport_PaidTime a Where 0=0 " & strWhere
             dbutil.sqlExecute(strSQL, objCnn)
         End If
         Dim strJoin As String

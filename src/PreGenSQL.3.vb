@@ -61,10 +61,8 @@ Partial Public Class PreGenSQL
             ' Delete old data as the key
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, reportTypeID, "SaleDate", "ShopID", New String() {reportTableName})
         Else
-            If StartDate <> "" Then
-                sql = "Delete From " & reportTableName & " Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(sql, objCnn)
-            End If
+            sql = "Delete a From " & reportTableName & " a Where 0=0 " & WhereCase
+            dbUtil.sqlExecute(sql, objCnn)
         End If
 
         Dim tableJoin As String
@@ -176,10 +174,8 @@ Partial Public Class PreGenSQL
             ' Delete old data as the key
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, reportTypeID, "SaleDate", "ShopID", New String() {reportTableName})
         Else
-            If StartDate <> "" Then
-                sql = "Delete From " & reportTableName & " Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(sql, objCnn)
-            End If
+            sql = "Delete a From " & reportTableName & " a Where 0=0 " & WhereCase
+            dbUtil.sqlExecute(sql, objCnn)
         End If
 
         Dim tableJoin As String = ""
@@ -303,10 +299,8 @@ Partial Public Class PreGenSQL
             ' Delete old data as the key
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, 7, "SaleDate", "ShopID", New String() {"Summary_PaymentJaldetroReport"})
         Else
-            If StartDate <> "" Then
-                sql = "Delete From Summary_PaymentJaldetroReport Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(sql, objCnn)
-            End If
+            sql = "Delete a From Summary_PaymentJaldetroReport a Where 0=0 " & WhereCaseForOrder
+            dbUtil.sqlExecute(sql, objCnn)
         End If
 
         Dim tableJoin As String

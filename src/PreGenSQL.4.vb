@@ -114,10 +114,8 @@ Partial Public Class PreGenSQL
                                                             "SaleDate", "ShopID", _
                                                             tableName)
         Else
-            If StartDate <> "" Then
-                sqlStr = "Delete From Summary_TranReport Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(sqlStr, objCnn)
-            End If
+            sqlStr = "Delete a From Summary_TranReport a Where 0=0 " & wDate
+            dbUtil.sqlExecute(sqlStr, objCnn)
         End If
 
         Dim ReportTableAdding As String

@@ -203,13 +203,11 @@ Partial Public Class PreGenSQL
             listSummaryTable(1) = "Summary_ProductReportAll"
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, 1, "SaleDate", "ShopID", listSummaryTable)
         Else
-            If StartDate <> "" Then
-                sql = "Delete From Summary_ProductReport" & " Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(sql, objCnn)
+            sql = "Delete a From Summary_ProductReport a" & " Where 0=0 " & strSaleDateCon
+            dbUtil.sqlExecute(sql, objCnn)
 
-                sql = "Delete From Summary_ProductReportAll" & " Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                dbUtil.sqlExecute(sql, objCnn)
-            End If
+            sql = "Delete a From Summary_ProductReportAll a" & " Where 0=0 " & strSaleDateCon
+            dbUtil.sqlExecute(sql, objCnn)
         End If
         'create dummy tranxtype
         If reportKeyForPrepareData <> "" Then

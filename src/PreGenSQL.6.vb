@@ -57,10 +57,8 @@ Partial Public Class PreGenSQL
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SESSIONSUMMARY, "SessionDate", "ShopID", _
                                          New String() {"Summary_SessionSummary"})
         Else
-            If StartDate <> "" Then
-                sqlv = "Delete From Summary_SessionSummary Where SessionDate >= " & StartDate & " AND SessionDate <= " & EndDate
-                dbUtil.sqlExecute(sqlv, objCnn)
-            End If
+            sqlv = "Delete c From Summary_SessionSummary c Where 0=0 " & whScan
+            dbUtil.sqlExecute(sqlv, objCnn)
         End If
 
         If reportKeyForPrepareData <> "" Then
@@ -193,10 +191,10 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUSHISALEFINAL, "busidate", "storenum", New String() {"Export_Sales_Final"})
         Else
-            If StartDate <> "" Then
-                sqlv = "Delete From Export_Sales_Final Where busidate >= " & StartDate & " AND busidate <= " & EndDate
-                dbUtil.sqlExecute(sqlv, objCnn)
-            End If
+            sqlv = "Delete From Export_Sales_Final Where 0=0 "
+            If StartDate <> "" Then sqlv = sqlv & " AND busidate >= " & StartDate
+            If EndDate <> "" Then sqlv = sqlv & " AND busidate <= " & EndDate
+            dbUtil.sqlExecute(sqlv, objCnn)
         End If
 
         If reportKeyForPrepareData <> "" Then
@@ -252,10 +250,10 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUSHISALEFINAL, "busidate", "storenum", New String() {"Export_Payment_POS"})
         Else
-            If StartDate <> "" Then
-                sqlv = "Delete From Export_Payment_POS Where busidate >= " & StartDate & " AND busidate <= " & EndDate
-                dbUtil.sqlExecute(sqlv, objCnn)
-            End If
+            sqlv = "Delete From Export_Payment_POS Where 0=0 "
+            If StartDate <> "" Then sqlv = sqlv & " AND busidate >= " & StartDate
+            If EndDate <> "" Then sqlv = sqlv & " AND busidate <= " & EndDate
+            dbUtil.sqlExecute(sqlv, objCnn)
         End If
 
         sqlv = "Insert INTO Export_Payment_POS(busidate, storenum, total, NAME) " & _

@@ -77,10 +77,8 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SALEHOURLYDATA, "SaleDate", "ShopID", New String() {"Summary_SaleHourlyProduct"})
         Else
-            If StartDate <> "" Then
-                strSQL = "Delete From Summary_SaleHourlyProduct Where SaleDate >= " & StartDate & " AND SaleDate <= " & endDate
-                Call dbUtil.sqlExecute(strSQL, objCnn)
-            End If
+            strSQL = "Delete a From Summary_SaleHourlyProduct a Where 0=0 " & sCriteria
+            Call dbUtil.sqlExecute(strSQL, objCnn)
         End If
 
         strSQL = "Create Table Summary_SaleHourlyProduct " & _
@@ -246,10 +244,8 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SALEMODEDATA, "SaleDate", "ShopID", New String() {"Summary_TranSaleModeReport"})
         Else
-            If StartDate <> "" Then
-                strSQL = "Delete From Summary_TranSaleModeReport Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                Call dbUtil.sqlExecute(strSQL, objCnn)
-            End If
+            strSQL = "Delete a From Summary_TranSaleModeReport a Where 0=0 " & sCriteria
+            Call dbUtil.sqlExecute(strSQL, objCnn)
         End If
         Dim strJoinTableForReCreateSummary As String
         Dim strForReCreateSummary As String

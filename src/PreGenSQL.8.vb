@@ -70,10 +70,8 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_STOCKDATA, "SaleDate", "ShopID", New String() {"Summary_ProductReport_StockOnly"})
         Else
-            If StartDate <> "" Then
-                SQL = "Delete From Summary_ProductReport_StockOnly Where SaleDate >= " + StartDate + " AND SaleDate <= " + EndDate
-                dbUtil.sqlExecute(SQL, objCnn)
-            End If
+            SQL = "Delete a From Summary_ProductReport_StockOnly a Where 0=0 " + OrderWhere
+            dbUtil.sqlExecute(SQL, objCnn)
 
         End If
 
@@ -195,10 +193,10 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_KDSPROCESSDATA, "SaleDate", "ShopID", New String() {"Summary_KDSProcessData"})
         Else
-            If StartDate <> "" Then
-                SQL = "Delete From Summary_KDSProcessData Where SaleDate >= " + StartDate + " AND SaleDate <= " + EndDate
-                dbUtil.sqlExecute(SQL, objCnn)
-            End If
+            SQL = "Delete From Summary_KDSProcessData Where 0=0 "
+            If StartDate <> "" Then SQL += " AND SaleDate >= " + StartDate
+            If EndDate <> "" Then SQL += " AND SaleDate <= " + EndDate
+            dbUtil.sqlExecute(SQL, objCnn)
 
         End If
 

@@ -158,12 +158,9 @@ Partial Public Class PreGenSQL
                 tableUse = "DummyTran"
                 DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", tableUse)
             Else '' for report criteria that it can't be Grant ReCreation and user need to check only for some days only.            
-                ' With no StartDate nothing is deleted. When StartDate is set, EndDate must be set
-                ' too, because it is spliced in without a check.
-                If StartDate <> "" Then
-                    sqlScript = "Delete From DummyTran Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                    dbUtil.sqlExecute(sqlScript, objCnn)
-                End If
+                ' The delete takes the same range as the copy below, either bound open.
+                sqlScript = "Delete From DummyTran Where 1=1 " & condStr
+                dbUtil.sqlExecute(sqlScript, objCnn)
             End If
 
             ' make Condition for Date for non deleted transaction
@@ -301,11 +298,10 @@ Partial Public Class PreGenSQL
                             "PaidByName varchar(100) NULL  " & _
                             ") ENGINE=InnoDB; "
                 dbUtil.sqlExecute(sqlScript, objCnn)
-                ' StartDate and EndDate may already be empty if DummyTran was created above.
-                ' Clearing them here only skips the delete; it does not widen the load, because
-                ' condStr was built earlier.
+                ' A new table is empty, so the payment step loads all history too.
                 StartDate = ""
                 EndDate = ""
+                condStr = ""
             Else
                 ' set type to InnoDB
                 objRow = dt.Rows(0) : If UCase(objRow("Engine")) <> "INNODB" Then dbUtil.sqlExecute("ALTER Table DummyTranPayment Engine = 'INNODB'", objCnn)
@@ -333,12 +329,9 @@ Partial Public Class PreGenSQL
                 tableUse = "DummyTranPayment"
                 DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", tableUse)
             Else '' for report criteria that it can't be Grant ReCreation and user need to check only for some days only.            
-                ' Same delete rule as for DummyTran: it runs only when StartDate is set, and
-                ' EndDate must also be set.
-                If StartDate <> "" Then
-                    sqlScript = "Delete From DummyTranPayment Where SaleDate >= " & StartDate & " AND SaleDate <= " & EndDate
-                    dbUtil.sqlExecute(sqlScript, objCnn)
-                End If
+                ' Same delete rule as for DummyTran: the range of the copy below.
+                sqlScript = "Delete From DummyTranPayment Where 1=1 " & condStr
+                dbUtil.sqlExecute(sqlScript, objCnn)
             End If
 
             ' make Condition for Date for non deleted transaction
@@ -351,7 +344,7 @@ Partial Public Class PreGenSQL
             Else
                 joinTableTran = " "
                 ' condStr reuses the range computed for DummyTran. The payment load is unfiltered
-                ' only when DummyTran was newly created, not when only this table was.
+                ' when either table was newly created.
                 whereCond = " " & condStr
             End If
 

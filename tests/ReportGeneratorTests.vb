@@ -197,15 +197,42 @@ Public Class ReportGeneratorTests
         Assert.Equal("2:4:1:120", CStr(Scalar("SELECT GROUP_CONCAT(ShopID, ':', FlexibleProductID, ':', ROUND(FlexibleAmount), ':', ROUND(FlexibleSalePrice)) FROM Summary_FlexibleProductDetail")))
     End Sub
 
+    ''' <summary>The rows of every report table there is, a dump each.</summary>
+    Private Function ReportTables() As String()
+        Return DbUtil.List("SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND " &
+                           "(TABLE_NAME LIKE 'summary\_%' OR TABLE_NAME LIKE 'export\_%' OR TABLE_NAME LIKE 'dummytran%') ORDER BY TABLE_NAME", Cnn) _
+            .Rows.Cast(Of DataRow)().Select(Function(r) Dump(CStr(r(0)))).ToArray()
+    End Function
+
     <Fact>
     Public Sub ASecondRunOfEveryTypeGivesTheSameRows()
         Dim everyType As Integer() = Enumerable.Range(REPORTTYPE_SUMMARYDATA, REPORTTYPE_PRODUCTINFLEXIBLEPRODUCT).ToArray()
         Generate(everyType)
-        Dim tables As String() = DbUtil.List("SHOW TABLES LIKE 'summary\_%'", Cnn).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))) _
-            .Concat({"DummyTran", "DummyTranPayment", "Export_Sales_Final", "Export_Payment_POS", "Export_Sale_OrderDetail", "Export_Sale_OrderTransaction"}).ToArray()
-        Dim first As String() = tables.Select(AddressOf Dump).ToArray()
+        Dim first As String() = ReportTables()
         Generate(everyType)
-        Assert.Equal(first, tables.Select(AddressOf Dump).ToArray())
+        Assert.Equal(first, ReportTables())
+    End Sub
+
+    <Fact>
+    Public Sub ASecondRunOverAnOpenRangeGivesTheSameRows()
+        Dim generators As Func(Of CDBUtil, MySqlConnection, String, String, String, Boolean)() = {
+            AddressOf GenSummaryData, AddressOf GenSummaryTranData, AddressOf GenSummaryPaymentData, AddressOf GenSummaryPromotionData,
+            AddressOf GenSummaryHourlyData, AddressOf GenSummaryPromotionReport, AddressOf GenSummaryPaymentDataJaldetro, AddressOf GenSessionSummary,
+            AddressOf GenSushiSaleFinal, AddressOf GenSummary_SaleHourlyProduct, AddressOf GenSummary_TranSaleModeReport,
+            AddressOf GenSummary_ProductReport_StockOnly, AddressOf GenSummary_KDSOrderProcessData, AddressOf GenSummary_DummyTranAndDummyTranPayment,
+            AddressOf GenSummary_ProductReport_CombineSaleNonSale, AddressOf GenSummary_SaleSummaryFromOrderDetail,
+            AddressOf GenSummary_DataBySaleModeReport, AddressOf GenSummaryProductInFlexibleSetReport}
+        ' No dates, a start date only and an end date only.
+        For Each range As String() In {New String() {"", ""}, New String() {"'2026-12-02'", ""}, New String() {"", "'2026-12-01'"}}
+            Dim first As String() = Nothing
+            For pass As Integer = 1 To 2
+                For Each generator In generators
+                    generator(DbUtil, Cnn, "", range(0), range(1))
+                Next
+                If pass = 1 Then first = ReportTables()
+            Next
+            Assert.Equal(first, ReportTables())
+        Next
     End Sub
 
 End Class
