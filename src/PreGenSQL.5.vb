@@ -339,6 +339,8 @@ Partial Public Class PreGenSQL
                 dbUtil.sqlExecute(sqlGenTable, objCnn)
             Next
         End If
+        dbUtil.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & strTableId, objCnn)
+        dbUtil.sqlExecute("DROP TABLE IF EXISTS DummyDeptOrdering_" & strTableId, objCnn)
 
         Return True
     End Function

@@ -19,6 +19,8 @@ Public Class ProductReportTests
         Assert.Equal(10D, CDec(coffee("MemberDiscount")))
         Assert.Equal("Coffee", CStr(coffee("ProductName")))
         Assert.Equal("S01", CStr(coffee("ShopCode")))
+        ' The run's own group and department orderings go with it.
+        Assert.Equal(0, Count("information_schema.TABLES", "TABLE_SCHEMA = DATABASE() AND TABLE_NAME LIKE 'dummy%ordering\_%'"))
     End Sub
 
     <Fact>
