@@ -289,7 +289,7 @@ Partial Public Class PreGenSQL
         GenSummaryPaymentDataProcess(dbUtil, objCnn, reportKeyForPrepareData, StartDate, EndDate, True)
         GenSummaryPromotionDataProcess(dbUtil, objCnn, reportKeyForPrepareData, StartDate, EndDate, True)
 
-        Return False
+        Return True
     End Function
     ''' <summary>
     ''' Fills three flexible product set tables: set lines, the products inside each set, and

@@ -189,6 +189,9 @@ Partial Public Class PreGenSQL
         Try
             dbUtil.sqlExecute("alter table `summary_productreport` add index `SaleDateIndex` (`SaleDate`)", objCnn)
             dbUtil.sqlExecute("alter table `summary_productreport` add index `SaleDateShopIndex` (`SaleDate`, `ShopID`)", objCnn)
+        Catch ex As Exception
+        End Try
+        Try
             dbUtil.sqlExecute("alter table `summary_productreportall` add index `SaleDateIndex` (`SaleDate`)", objCnn)
         Catch ex As Exception
         End Try

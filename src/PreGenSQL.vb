@@ -182,9 +182,9 @@ Partial Public Class PreGenSQL
         Dim strSQL As String = "INSERT INTO ReportBatchLog (TypeID,Status,Remark,StartTime) VALUES (1,1,'Start'," & startTime & ")"
         dbUtil.sqlExecute(strSQL, objCnn)
 
-        ' The new BatchID is read back as the highest ID in the table, not from the insert
-        ' itself.
-        strSQL = "Select MAX(BatchID) As MaxID from ReportBatchLog"
+        ' The new BatchID is read back from this connection's own insert, so batches that
+        ' other stations open at the same time do not get mixed up.
+        strSQL = "Select LAST_INSERT_ID() As MaxID"
         Dim dtReportBatchID As DataTable = dbUtil.List(strSQL, objCnn)
 
         If dtReportBatchID.Rows.Count = 0 Then
