@@ -13,7 +13,7 @@ Partial Public Class PreGenSQL
         Dim reportTableName As String
         If isBySaleMode = False Then
             reportTableName = "Summary_PromotionReport"
-            reportTypeID = 4
+            reportTypeID = REPORTTYPE_PROMOTIONDATA
         Else
             ' by sale mode
             reportTableName = "Summary_PromotionReportBySaleMode"
@@ -115,7 +115,7 @@ Partial Public Class PreGenSQL
         Dim reportTableName As String
         If isBySaleMode = False Then
             reportTableName = "Summary_PaymentReport"
-            reportTypeID = 3
+            reportTypeID = REPORTTYPE_PAYMENTDATA
         Else
             ' by sale mode
             reportTableName = "Summary_PaymentReportBySaleMode"
@@ -297,7 +297,7 @@ Partial Public Class PreGenSQL
 
         If reportKeyForPrepareData <> "" Then
             ' Delete old data as the key
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, 7, "SaleDate", "ShopID", New String() {"Summary_PaymentJaldetroReport"})
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_PAYMENTJALDETRO, "SaleDate", "ShopID", New String() {"Summary_PaymentJaldetroReport"})
         Else
             sql = "Delete a From Summary_PaymentJaldetroReport a Where 0=0 " & WhereCaseForOrder
             dbUtil.sqlExecute(sql, objCnn)
@@ -306,8 +306,8 @@ Partial Public Class PreGenSQL
         Dim tableJoin As String
         If reportKeyForPrepareData <> "" Then
             tableJoin = ", ReportSummaryForReCreateSummary rc "
-            WhereCaseForOrder = " AND rc.ReCreateKey = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & 7 & " AND rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
-            WhereCaseForCashOut = " AND rc.ReCreateKey = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & 7 & " AND rc.ShopID = a.ShopID AND rc.SaleDate = a.CashOutDate "
+            WhereCaseForOrder = " AND rc.ReCreateKey = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & REPORTTYPE_PAYMENTJALDETRO & " AND rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
+            WhereCaseForCashOut = " AND rc.ReCreateKey = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & REPORTTYPE_PAYMENTJALDETRO & " AND rc.ShopID = a.ShopID AND rc.SaleDate = a.CashOutDate "
         Else
             tableJoin = " "
             WhereCaseForOrder = " " & WhereCaseForOrder

@@ -51,7 +51,7 @@ Partial Public Class PreGenSQL
 
         If reportKeyForPrepareData <> "" Then
             Dim ss As String() = {"Summary_PromotionDiscountSummary"}
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, 6, "SaleDate", "ShopID", ss)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYPROMOTION, "SaleDate", "ShopID", ss)
         Else
             strSQL = "Delete a From Summary_PromotionDiscountSummary a Where 0=0 " & strWhere
             dbUtil.sqlExecute(strSQL, objCnn)
@@ -62,7 +62,7 @@ Partial Public Class PreGenSQL
             strJoin = " INNER JOIN ReportSummaryForReCreateSummary rc ON " & _
                 " rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
             strWhereRecreate = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & _
-                "' AND " & " rc.ReportTypeID = " & 6 & " "
+                "' AND " & " rc.ReportTypeID = " & REPORTTYPE_SUMMARYPROMOTION & " "
         Else
             strJoin = " "
             strWhereRecreate = " " & strWhere
@@ -244,7 +244,7 @@ Partial Public Class PreGenSQL
 
         If reportKeyForPrepareData <> "" Then
             Dim ss As String() = {"Summary_HourlyReport", "Summary_HourlyReport_PaidTime"}
-            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, 5, "SaleDate", "ShopID", ss)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_HOURLYDATA, "SaleDate", "ShopID", ss)
         Else
             ' delete the existing data of the date range before it is generated again
             strSQL = "Delete a From Summary_HourlyReport a Where 0=0 " & strWhere
@@ -260,7 +260,7 @@ Partial Public Class PreGenSQL
             strJoin = " INNER JOIN ReportSummaryForReCreateSummary rc ON " & _
                 " rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
             strWhereRecreate = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & _
-                "' AND " & " rc.ReportTypeID = " & 5 & " "
+                "' AND " & " rc.ReportTypeID = " & REPORTTYPE_HOURLYDATA & " "
         Else
             strJoin = " "
             strWhereRecreate = " " & strWhere

@@ -139,12 +139,12 @@ Partial Public Class PreGenSQL
                         " Amount, totalPrice, TotalRetailPrice, SalePrice, MemberDiscount, StaffDiscount, CouponDiscount, VoucherDiscount, " & _
                         " OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount " & _
                         isCalTaxStr2
-        ' The leading 0=0 lets every later filter begin with AND. Rows whose TransactionStatusID
-        ' equals REPORTTYPE_SALEMODEDATA (11) are not copied.
+        ' The leading 0=0 lets every later filter begin with AND. Rows of stock-only transactions
+        ' (TransactionStatusID 11) are not copied; they come from Summary_ProductReport_StockOnly.
         SqlStr = insertStr & _
                 SelectStr & _
                  "From Summary_ProductReport a " & reCreateJoinStr & _
-                 "Where 0=0 AND TransactionStatusID <> " & REPORTTYPE_SALEMODEDATA & " " & whereStr
+                 "Where 0=0 AND TransactionStatusID <> 11 " & whereStr
         dbutil.sqlExecute(SqlStr, objCnn)
 
         'Add Product have not transaction

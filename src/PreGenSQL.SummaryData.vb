@@ -204,7 +204,7 @@ Partial Public Class PreGenSQL
             Dim listSummaryTable(1) As String
             listSummaryTable(0) = "Summary_ProductReport"
             listSummaryTable(1) = "Summary_ProductReportAll"
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, 1, "SaleDate", "ShopID", listSummaryTable)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYDATA, "SaleDate", "ShopID", listSummaryTable)
         Else
             sql = "Delete a From Summary_ProductReport a" & " Where 0=0 " & strSaleDateCon
             dbUtil.sqlExecute(sql, objCnn)
@@ -215,7 +215,7 @@ Partial Public Class PreGenSQL
         'create dummy tranxtype
         If reportKeyForPrepareData <> "" Then
             strInnerReCreateCon = " INNER JOIN ReportSummaryForReCreateSummary rc ON rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
-            strDummyTransTableCon = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & 1 & " "
+            strDummyTransTableCon = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & REPORTTYPE_SUMMARYDATA & " "
         Else
             strInnerReCreateCon = " "
             strDummyTransTableCon = " " & strSaleDateCon

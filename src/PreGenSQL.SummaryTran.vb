@@ -110,7 +110,7 @@ Partial Public Class PreGenSQL
             'Add Support for partition Table
             Dim tableName(0) As String
             tableName(0) = "Summary_TranReport"
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, 2, _
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYTRAN, _
                                                             "SaleDate", "ShopID", _
                                                             tableName)
         Else
@@ -123,7 +123,7 @@ Partial Public Class PreGenSQL
         If reportKeyForPrepareData <> "" Then
             ReportTableAdding = ", ReportSummaryForReCreateSummary rc "
             ReportCriteria = " AND rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' " & _
-                "AND  rc.ReportTypeID = " & 2
+                "AND  rc.ReportTypeID = " & REPORTTYPE_SUMMARYTRAN
         Else
             ReportTableAdding = " "
             ReportCriteria = " " & wDate
