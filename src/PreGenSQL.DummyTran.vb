@@ -1,13 +1,8 @@
 Imports System.Data
-Imports System.Data.OleDb
-Imports System.Data.SqlClient
 Imports MySql.Data.MySqlClient
 Imports POSMySQL.POSControl
 Imports POSDBSQLFront.POSUtilSQL
 Imports pRoMiSeUtil.pRoMiSeUtil
-Imports PreGenDataSQL.PreGenSQL
-Imports POSCalculateDataForExport.CalSQLForRpt
-Imports pRoMiSeProgramProperty.pRoMiSeRptProp
 Partial Public Class PreGenSQL
 
 

@@ -9,7 +9,7 @@ Partial Public Class PreGenSQL
         Dim WhereCase As String = ""
         Dim sql, sqlInsert As String
         Dim tb As DataTable
-        Dim reportTypeID As Integer = 1
+        Dim reportTypeID As Integer
         Dim reportTableName As String
         If isBySaleMode = False Then
             reportTableName = "Summary_PromotionReport"
@@ -111,7 +111,7 @@ Partial Public Class PreGenSQL
         Dim sql, sqlInsert As String
         Dim tb As DataTable
         Dim isAddTotalBillField, isAddPayTypeField As Boolean
-        Dim reportTypeID As Integer = 1
+        Dim reportTypeID As Integer
         Dim reportTableName As String
         If isBySaleMode = False Then
             reportTableName = "Summary_PaymentReport"
@@ -266,7 +266,6 @@ Partial Public Class PreGenSQL
         Dim WhereCaseForOrder As String = ""
         Dim WhereCaseForCashOut As String = ""
         Dim tb As DataTable
-        Dim reportTypeID As Integer = 1
         If StartDate <> "" Then
             WhereCaseForOrder = WhereCaseForOrder & " AND a.SaleDate >= " & StartDate
             WhereCaseForCashOut = WhereCaseForCashOut & " AND a.CashOutDate >= " & StartDate

@@ -3,7 +3,6 @@ Imports pRoMiSeUtil.pRoMiSeUtil
 Partial Public Class PreGenSQL
 
     Public Shared Function GenSummaryPromotionReport(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
-        Dim nCount As Integer = 1
         dbUtil.sqlExecute("drop view if exists Summary_PromotionDiscountSummary", objCnn)
 
         Dim strSQL As String = "SHOW TABLE STATUS WHERE NAME='Summary_PromotionDiscountSummary'"
@@ -143,7 +142,6 @@ Partial Public Class PreGenSQL
 
     Public Shared Function GenSummaryHourlyData(ByVal dbutil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
         Dim strWhere As String = ""
-        Dim nCount As Integer = 1
         If StartDate <> "" Then
             strWhere = strWhere & " AND a.SaleDate >= " & StartDate
         End If

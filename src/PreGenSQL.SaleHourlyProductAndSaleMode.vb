@@ -14,7 +14,6 @@ Partial Public Class PreGenSQL
         Dim xDate As Date
         Dim dtTechDateList As DataTable
         'this part is for summary_saleHourlyProduct
-        Dim formatting As Boolean = True
         dbUtil.sqlExecute("drop view if exists Summary_SaleHourlyProduct", objCnn)
 
         strSQL = "SHOW TABLE STATUS WHERE NAME='Summary_SaleHourlyProduct'"
@@ -117,8 +116,6 @@ Partial Public Class PreGenSQL
            "ENGINE = InnoDB"
 
 
-        Dim ic As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
-
         Dim strJoinTableForReCreateSummary As String
         Dim strForReCreateSummary As String
         If reportKeyForPrepareData <> "" Then
@@ -185,7 +182,6 @@ Partial Public Class PreGenSQL
 
     Public Shared Function GenSummary_TranSaleModeReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
         Dim sCriteria As String
-        Dim formatting As Boolean = True
 
         dbUtil.sqlExecute("drop view if exists Summary_TranSaleModeReport", objCnn)
 

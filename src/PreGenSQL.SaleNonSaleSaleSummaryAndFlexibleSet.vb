@@ -2,12 +2,9 @@ Imports POSMySQL.POSControl
 Imports MySql.Data.MySqlClient
 Imports System.Data
 Imports POSCalculateDataForExport.POSCalculateDataForExport
-Imports POSCalculateDataForExport.POSCalculateReportSQL
 Imports pRoMiSeProgramProperty.ProgramPropertyFunction
-Imports POSMySQL.SQL.ShopDBSQL.ShopDBSQL
 Imports POSMySQL.SQL.ShopDBTableName.ShopDBTableName
 Imports pRoMiSeUtil.pRoMiSeUtil
-Imports POSMySQL.ClassConstant.ReportKeyMessage
 
 Partial Public Class PreGenSQL
     ''' <summary>
@@ -16,7 +13,6 @@ Partial Public Class PreGenSQL
     ''' use, and the scope is either a report key or a date range.
     ''' </summary>
     Public Shared Function GenSummary_ProductReport_CombineSaleNonSale(ByVal dbutil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
-        Dim val As Integer = 1
         Dim SqlStr, whereStr, reCreateJoinStr As String
         Dim dt As DataTable
         Dim isCanNotComputeVAT As Boolean
@@ -175,8 +171,7 @@ Partial Public Class PreGenSQL
     ''' temporary per-receipt table.
     ''' </summary>
     Public Shared Function GenSummary_SaleSummaryFromOrderDetail(ByVal dbutil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
-        Dim val As Integer = 1
-        Dim SqlStr, whereStr, reCreateJoinStr As String
+        Dim SqlStr, reCreateJoinStr As String
         Dim dt As DataTable
         ' The work table is a temporary table, so it belongs to this connection alone and runs
         ' started at the same time on other connections cannot drop or refill it.
@@ -298,7 +293,7 @@ Partial Public Class PreGenSQL
     Public Shared Function GenSummaryProductInFlexibleSetReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
 
         Dim SqlStr, ConditionStr As String
-        Dim val As Integer = 1, ProductCondition, flexibleCondition As String
+        Dim ProductCondition, flexibleCondition As String
         Dim ConditionJoinReCreate As String
 
         Dim dt As DataTable

@@ -1,9 +1,7 @@
 Imports System
 Imports POSMySQL.POSControl
 Imports POSDBSQLFront.POSUtilSQL
-Imports pRoMiSeProgramProperty.PrgPropControl
 Imports pRoMiSeUtil.pRoMiSeUtil
-Imports POSCalculateDataForExport.CalculateDataForExport
 Imports MySql.Data.MySqlClient
 
 Partial Public Class PreGenSQL
@@ -12,10 +10,9 @@ Partial Public Class PreGenSQL
     Public Shared Function GenSessionSummary(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
         Dim sqlv As String
         Dim whScan As String = ""
-        Dim CashInOutPutIntoDeposit As Integer = 1
         Dim joinRCTb As String
         Dim wher As String
-        Dim sqls As String, Sqlt As String
+        Dim Sqlt As String
         Dim sqlvs As String
         Dim isExistDepositTransactionHistoryPayDetailTb As Boolean
         Dim db1 As DataTable
@@ -145,7 +142,6 @@ Partial Public Class PreGenSQL
         Dim joinRCTb As String
         Dim wher As String
         Dim ifExistTotalPriceFd As Boolean
-        Dim CashInOutPutIntoDeposit As Integer = 1
 
         Dim db1 As DataTable
 

@@ -19,7 +19,6 @@ Partial Public Class PreGenSQL
         Dim strSaleDateCon As String = ""
         Dim strInnerReCreateCon As String = "" 'ReCreate[Key]
         Dim strDummyTransTableCon As String = "" 'ReCreate[Key]
-        Dim productNameForReport As String = "p." & GetProductNameForReport(dbUtil, objCnn, 1) & " As ProductName"
         Dim productNameForReportMinus As String = "p." & GetProductNameForReport(dbUtil, objCnn, 1)
         ' Sale mode 1 keeps the plain product name. Other modes add PrefixText before the name
         ' when PositionPrefix is 0 and after it otherwise. For example, prefix "TA-" with "Tea"
@@ -33,7 +32,6 @@ Partial Public Class PreGenSQL
         Else
             bIsExportSaleTransaction = False
         End If
-        Dim strExportSaleTransaction As String = ""
         Dim strExportTableToSelectSaleData As String = ""
         Dim strExportFieldToSelectSaleData As String = ""
         Dim strExportTableUnionSelectSaleData As String = ""

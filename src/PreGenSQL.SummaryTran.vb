@@ -1,5 +1,4 @@
 Imports System.data
-Imports System.Data.SqlClient
 Imports MySql.Data.MySqlClient
 Imports POSMySQL.POSControl
 Imports POSDBSQLFront.POSUtilSQL
