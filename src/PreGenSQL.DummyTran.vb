@@ -17,12 +17,10 @@ Partial Public Class PreGenSQL
         Dim condStr As String
         Dim dt As DataTable
         Dim sqlScript As String = ""
-        Dim tableUse As String
         Dim joinTableTran As String
         Dim whereCond As String
         Dim sTemp As String = ""
 
-        Dim objRow As DataRow
         ' Any view with this name is dropped so the status check below sees only a real table and
         ' CREATE TABLE can use the name. This runs before the Try, so a failure here is not logged
         ' through InsertErrorDetail.
@@ -118,7 +116,7 @@ Partial Public Class PreGenSQL
                 EndDate = ""
             Else
                 ' set type to InnoDB
-                objRow = dt.Rows(0) : If UCase(objRow("Engine")) <> "INNODB" Then dbUtil.sqlExecute("ALTER Table DummyTran Engine = 'INNODB'", objCnn)
+                If UCase(dt.Rows(0)("Engine")) <> "INNODB" Then dbUtil.sqlExecute("ALTER Table DummyTran Engine = 'INNODB'", objCnn)
             End If
 
             ' add Transaction Exempt VAT
@@ -150,8 +148,7 @@ Partial Public Class PreGenSQL
             ' With a key, the helper clears this table by key and report type, matching on the
             ' SaleDate and ShopID columns. The date range is not used in this path.
             If reportKeyForPrepareData <> "" Then
-                tableUse = "DummyTran"
-                DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", tableUse)
+                DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", "DummyTran")
             Else '' for report criteria that it can't be Grant ReCreation and user need to check only for some days only.            
                 ' The delete takes the same range as the copy below, either bound open.
                 sqlScript = "Delete From DummyTran Where 1=1 " & condStr
@@ -178,7 +175,6 @@ Partial Public Class PreGenSQL
 
             ' Copy Original Data to destination Table Dector data date by condStr
             Dim vatField As String = ""
-            Dim query As String
             ' Source databases without this column load 0, so the INSERT column list stays the
             ' same either way.
             If IsFieldNameExist(dbUtil, objCnn, "OrderTransaction", "TransactionExemptVAT") = True Then
@@ -191,7 +187,7 @@ Partial Public Class PreGenSQL
             ' example, pl.ProductLevelName AS ProductLevelName lands in ShopName. vatField is
             ' appended last to line up with TransactionExemptVAT at the end of the column list, so
             ' both lists must be kept in the same order.
-            query = "INSERT INTO DummyTran(ShopID, ShopCode, ShopName, ShopOrdering, TransactionID, " & _
+            sqlScript = "INSERT INTO DummyTran(ShopID, ShopCode, ShopName, ShopOrdering, TransactionID, " & _
                  "ComputerID, OrderDetailID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, " & _
                  "SessionID, CloseComputerID, OpenTime, CloseTime, VoidTime, OpenStaffID, PaidStaffID, " & _
                  "VoidStaffID, VoidReason, TransactionStatusID, TransactionVATAble, TransactionVAT, " & _
@@ -235,7 +231,6 @@ Partial Public Class PreGenSQL
                  "LEFT JOIN orderproductlinkdetail bb ON(((b.OrderDetailID = bb.OrderDetailID) AND  (b.TransactionID = bb.TransactionID) " & _
                  "AND (b.ComputerID = bb.ComputerID)))) " & _
                  "Where 1=1 " & whereCond
-            sqlScript = query
             dbUtil.sqlExecute(sqlScript, objCnn)
 
             ' *** Paydetail
@@ -299,7 +294,7 @@ Partial Public Class PreGenSQL
                 condStr = ""
             Else
                 ' set type to InnoDB
-                objRow = dt.Rows(0) : If UCase(objRow("Engine")) <> "INNODB" Then dbUtil.sqlExecute("ALTER Table DummyTranPayment Engine = 'INNODB'", objCnn)
+                If UCase(dt.Rows(0)("Engine")) <> "INNODB" Then dbUtil.sqlExecute("ALTER Table DummyTranPayment Engine = 'INNODB'", objCnn)
             End If
 
 
@@ -321,8 +316,7 @@ Partial Public Class PreGenSQL
 
             ' clear target data
             If reportKeyForPrepareData <> "" Then
-                tableUse = "DummyTranPayment"
-                DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", tableUse)
+                DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", "DummyTranPayment")
             Else '' for report criteria that it can't be Grant ReCreation and user need to check only for some days only.            
                 ' Same delete rule as for DummyTran: the range of the copy below.
                 sqlScript = "Delete From DummyTranPayment Where 1=1 " & condStr
@@ -353,7 +347,7 @@ Partial Public Class PreGenSQL
             sTemp = "Insert Data To DummyTranPayment"
             ' Columns are matched by position here too. d.Amount fills PaidAmount and e.PayType
             ' fills PayTypeName.
-            query = "INSERT INTO DummyTranPayment(ShopID, ShopOrdering, ShopCode, ShopName,  " & _
+            sqlScript = "INSERT INTO DummyTranPayment(ShopID, ShopOrdering, ShopCode, ShopName,  " & _
                  "TransactionID, ComputerID, PayDetailID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear,  " & _
                  "SessionID, CloseComputerID, OpenTime, Closetime, VoidTime, OpenStaffID, PaidStaffID, " & _
                  "VoidStaffID, VoidReason,  TransactionStatusID, TransactionVATAble, TransactionVAT, " & _
@@ -379,7 +373,6 @@ Partial Public Class PreGenSQL
              "AND (a.TransactionID = d.TransactionID) " & _
              "AND (a.ComputerID = d.ComputerID) " & _
              "AND  (d.PayTypeID = e.TypeID))" & whereCond
-            sqlScript = query
             dbUtil.sqlExecute(sqlScript, objCnn)
 
             Return True

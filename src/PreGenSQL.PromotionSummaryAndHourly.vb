@@ -39,18 +39,11 @@ Partial Public Class PreGenSQL
             strWhere = strWhere & " AND a.SaleDate <= " & EndDate
         End If
 
-        Try
-            dbUtil.sqlExecute("alter table `Summary_PromotionDiscountSummary` add index `SaleDateIndex` (`SaleDate`)", objCnn)
-            dbUtil.sqlExecute("alter table `Summary_PromotionDiscountSummary` add index `SaleDateShopIndex` (`SaleDate`, `ShopID`)", objCnn)
-        Catch ex As Exception
-        End Try
-
 
         Dim strInsert As String = "Insert INTO Summary_PromotionDiscountSummary(ShopID, SaleDate, PromotionID, ProductID, ProductCode, ProductName, Amount, PricePerUnit, Discount, TotalCoupon, ProductSetType) "
 
         If reportKeyForPrepareData <> "" Then
-            Dim ss As String() = {"Summary_PromotionDiscountSummary"}
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYPROMOTION, "SaleDate", "ShopID", ss)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYPROMOTION, "SaleDate", "ShopID", "Summary_PromotionDiscountSummary")
         Else
             strSQL = "Delete a From Summary_PromotionDiscountSummary a Where 0=0 " & strWhere
             dbUtil.sqlExecute(strSQL, objCnn)
@@ -241,8 +234,7 @@ Partial Public Class PreGenSQL
         End Try
 
         If reportKeyForPrepareData <> "" Then
-            Dim ss As String() = {"Summary_HourlyReport", "Summary_HourlyReport_PaidTime"}
-            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_HOURLYDATA, "SaleDate", "ShopID", ss)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_HOURLYDATA, "SaleDate", "ShopID", "Summary_HourlyReport", "Summary_HourlyReport_PaidTime")
         Else
             ' delete the existing data of the date range before it is generated again
             strSQL = "Delete a From Summary_HourlyReport a Where 0=0 " & strWhere

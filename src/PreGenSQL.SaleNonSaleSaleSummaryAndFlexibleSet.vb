@@ -15,16 +15,10 @@ Partial Public Class PreGenSQL
     Public Shared Function GenSummary_ProductReport_CombineSaleNonSale(ByVal dbutil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
         Dim SqlStr, whereStr, reCreateJoinStr As String
         Dim dt As DataTable
-        Dim isCanNotComputeVAT As Boolean
+        Dim isExportSaleTransaction As Boolean
         ' A property value of 1 adds the eight before-VAT/VAT columns to the copy below. Any other
         ' value leaves them at their default of 0.
-        isCanNotComputeVAT = (GetProgramPropertyValueInDB(dbutil, objCnn, 9, 1, 5, 0) = 1)
-        Dim isCreateNew As Boolean
-        If isCanNotComputeVAT = True Then
-            isCreateNew = True
-        Else
-            isCreateNew = False
-        End If
+        isExportSaleTransaction = (GetProgramPropertyValueInDB(dbutil, objCnn, 9, 1, 5, 0) = 1)
         SqlStr = "SHOW TABLE STATUS " & _
                  "WHERE NAME='Summary_ProductReport_CombineSaleNonSale'"
         dt = dbutil.List(SqlStr, objCnn)
@@ -77,12 +71,10 @@ Partial Public Class PreGenSQL
             whereStr += " AND a.SaleDate <= " & EndDate
         End If
 
-        Dim tableNameArray(0) As String
         If reportKeyForPrepareData <> "" Then
-            tableNameArray(0) = "Summary_ProductReport_CombineSaleNonSale"
             ' With a report key, rows are removed by key, report type and the SaleDate/ShopID
             ' columns instead of by date range.
-            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_PRODUCTREPORT_SALENONSALE, ProductReportSale_SaleDate, ProductReportSale_ShopID, tableNameArray)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_PRODUCTREPORT_SALENONSALE, ProductReportSale_SaleDate, ProductReportSale_ShopID, "Summary_ProductReport_CombineSaleNonSale")
         Else
             ' The delete takes the range of the copy below, either bound open.
             SqlStr = "Delete a From Summary_ProductReport_CombineSaleNonSale a " & _
@@ -109,7 +101,7 @@ Partial Public Class PreGenSQL
         Dim insertStr, SelectStr As String
         ' Both strings must list the eight VAT columns in the same order, since insertStr and
         ' SelectStr are matched by position.
-        If isCreateNew = True Then
+        If isExportSaleTransaction = True Then
             isCalTaxStr = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, " & _
                           "Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
             isCalTaxStr2 = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, " & _
@@ -212,11 +204,8 @@ Partial Public Class PreGenSQL
         If EndDate <> "" Then
             whereCondition += " AND ot.SaleDate <= " & EndDate
         End If
-        Dim tableNameArray(0) As String
         If reportKeyForPrepareData <> "" Then
-            tableNameArray(0) = "Summary_SaleSummaryFromOrderDetail"
-
-            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_SALESUMMARYFROMORDERDETAIL, SaleSummary_SaleDate, SaleSummary_ShopID, tableNameArray)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbutil, objCnn, reportKeyForPrepareData, REPORTTYPE_SALESUMMARYFROMORDERDETAIL, SaleSummary_SaleDate, SaleSummary_ShopID, "Summary_SaleSummaryFromOrderDetail")
         Else
             SqlStr = "Delete ot From Summary_SaleSummaryFromOrderDetail ot " & _
                      "Where 0=0 " & whereCondition
@@ -246,7 +235,7 @@ Partial Public Class PreGenSQL
                  "From OrderTransaction ot, OrderDetail od, OrderDiscountDetail odd " & reCreateJoinStr & _
                  "Where ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
                  " od.TransactionID = odd.TransactionID AND od.ComputerID = odd.ComputerID AND od.OrderDetailID = odd.OrderDetailID AND " & _
-                 " od.OrderStatusID NOT IN (" & 3 & ") AND ot.ReceiptID <> 0 " & whereCondition & _
+                 " od.OrderStatusID NOT IN (3) AND ot.ReceiptID <> 0 " & whereCondition & _
                  " Group By ot.TransactionID, ot.ComputerID "
         dbutil.sqlExecute(SqlStr, objCnn)
 
@@ -342,12 +331,8 @@ Partial Public Class PreGenSQL
 
         ' All three tables are cleared for the same scope, because the later tables are built from
         ' Summary_FlexibleOrderDetail.
-        Dim tableNameArray(2) As String
         If reportKeyForPrepareData <> "" Then
-            tableNameArray(0) = "Summary_FlexibleOrderDetail"
-            tableNameArray(1) = "Summary_ProductInFlexible"
-            tableNameArray(2) = "Summary_FlexibleProductDetail"
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_PRODUCTINFLEXIBLEPRODUCT, ProductSummary_SaleDate, ProductSummary_ShopID, tableNameArray)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_PRODUCTINFLEXIBLEPRODUCT, ProductSummary_SaleDate, ProductSummary_ShopID, "Summary_FlexibleOrderDetail", "Summary_ProductInFlexible", "Summary_FlexibleProductDetail")
         Else
             SqlStr = "Delete ot From Summary_FlexibleOrderDetail ot " & _
                      "Where 0=0 " & ConditionStr
@@ -375,8 +360,8 @@ Partial Public Class PreGenSQL
         End If
         ' Set lines are ProductSetType 6 or 7 with OrderStatusID 1, 2 or 5. Component lines are
         ' filtered on the same order statuses.
-        flexibleCondition = CStr(1) & ", " & CStr(2) & ", " & CStr(5)
-        ProductCondition = CStr(6) & ", " & CStr(7)
+        flexibleCondition = "1, 2, 5"
+        ProductCondition = "6, 7"
 
         'Add Transaction to temp
         SqlStr = "INSERT INTO Summary_FlexibleOrderDetail(SaleDate, ShopID, TransactionStatusID, OrderStatusID, VATPercent, TransactionID, ComputerID, OrderDetailID, " & _

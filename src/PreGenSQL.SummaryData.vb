@@ -25,13 +25,7 @@ Partial Public Class PreGenSQL
         ' gives "TA-Tea" at position 0 and "TeaTA-" at any other position.
         Dim sqlInnerJoinTableProductName As String = "IF(b.SaleMode = 1," & productNameForReportMinus & ",IF(sm.PositionPrefix=0,CONCAT(sm.PrefixText," & productNameForReportMinus & "),CONCAT(" & productNameForReportMinus & ",sm.PrefixText))) As ProductName "
         ' A stored value of 1 turns on the before-VAT and VAT export columns for both inserts.
-        Dim UserIncludeOrderDiscountInDetailDiscount As Boolean = pRoMiSeProgramProperty.ProgramPropertyFunction.GetProgramPropertyValueInDB(dbUtil, objCnn, 9, 1, 5, 0) = 1
-        Dim bIsExportSaleTransaction As Boolean
-        If UserIncludeOrderDiscountInDetailDiscount = True Then
-            bIsExportSaleTransaction = True
-        Else
-            bIsExportSaleTransaction = False
-        End If
+        Dim bIsExportSaleTransaction As Boolean = pRoMiSeProgramProperty.ProgramPropertyFunction.GetProgramPropertyValueInDB(dbUtil, objCnn, 9, 1, 5, 0) = 1
         Dim strExportTableToSelectSaleData As String = ""
         Dim strExportFieldToSelectSaleData As String = ""
         Dim strExportTableUnionSelectSaleData As String = ""
@@ -199,10 +193,7 @@ Partial Public Class PreGenSQL
         End If
         'delete data that will be recreated
         If reportKeyForPrepareData <> "" Then
-            Dim listSummaryTable(1) As String
-            listSummaryTable(0) = "Summary_ProductReport"
-            listSummaryTable(1) = "Summary_ProductReportAll"
-            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYDATA, "SaleDate", "ShopID", listSummaryTable)
+            DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYDATA, "SaleDate", "ShopID", "Summary_ProductReport", "Summary_ProductReportAll")
         Else
             sql = "Delete a From Summary_ProductReport a" & " Where 0=0 " & strSaleDateCon
             dbUtil.sqlExecute(sql, objCnn)
@@ -377,8 +368,7 @@ Partial Public Class PreGenSQL
             StrMinSaleDate = StartDate
             StrMaxSaleDate = EndDate
         End If
-        strSqlCmd = REPORTTYPE_CALCULATESALEDATAFOREXPORT
-        PreGenSummaryDataProcessForSelectShop(dbUtil, objCnn, 1, strSqlCmd, "", StrMinSaleDate, StrMaxSaleDate)
+        PreGenSummaryDataProcessForSelectShop(dbUtil, objCnn, 1, CStr(REPORTTYPE_CALCULATESALEDATAFOREXPORT), "", StrMinSaleDate, StrMaxSaleDate)
     End Sub
 #End Region
 

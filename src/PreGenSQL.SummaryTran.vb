@@ -17,13 +17,7 @@ Partial Public Class PreGenSQL
 
         Dim sqlStr As String
 
-        Dim IsExportData As Boolean
-        If GetProgramPropertyValueInDB(dbUtil, objCnn, _
-                                       9, 1, 5, 0) = 1 Then
-            IsExportData = True
-        Else
-            IsExportData = False
-        End If
+        Dim IsExportData As Boolean = GetProgramPropertyValueInDB(dbUtil, objCnn, 9, 1, 5, 0) = 1
 
 
         Dim wDate As String
@@ -67,9 +61,8 @@ Partial Public Class PreGenSQL
         End If
 
         Dim objList As DataTable
-        Dim wStr2 As String
-        wStr2 = "SHOW TABLE STATUS WHERE NAME='Summary_TranReport'"
-        objList = dbUtil.List(wStr2, objCnn)
+        sqlStr = "SHOW TABLE STATUS WHERE NAME='Summary_TranReport'"
+        objList = dbUtil.List(sqlStr, objCnn)
         If objList.Rows.Count = 0 Then
             sqlStr = "create table if not exists Summary_TranReport (ShopID int, ShopCode varchar(50), ShopName varchar(100), ShopOrdering int, SaleDate datetime, DocType int,TransactionStatusID tinyint,TotalBill int, TotalCustomer int, TransactionVATable decimal(18,4), TransactionVAT decimal(18,4), TransactionExcludeVAT decimal(18,4), ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4), TransactionExemptVAT decimal(18,4), ReceiptTotalAmount decimal(18,4), TotalDiscount decimal(18,4), SalePrice decimal(18,4), TotalRetailPrice decimal(18,4)" & OtherIncomeFieldStrForCreate & ") ENGINE = InnoDB"
             dbUtil.sqlExecute(sqlStr, objCnn)           
@@ -106,12 +99,9 @@ Partial Public Class PreGenSQL
         End If
 
         If reportKeyForPrepareData <> "" Then
-            'Add Support for partition Table
-            Dim tableName(0) As String
-            tableName(0) = "Summary_TranReport"
             DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_SUMMARYTRAN, _
                                                             "SaleDate", "ShopID", _
-                                                            tableName)
+                                                            "Summary_TranReport")
         Else
             sqlStr = "Delete a From Summary_TranReport a Where 0=0 " & wDate
             dbUtil.sqlExecute(sqlStr, objCnn)
@@ -168,7 +158,7 @@ Partial Public Class PreGenSQL
                  "FROM OrderTransaction a ,ProductLevel pl " & ReportTableAdding & SaleTransactionExportTableName & _
                  " Where a.ShopID=pl.ProductLevelID AND a.ReceiptID>0 " & ReportCriteria & SaleTransactionExportFieldName & " Group By a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,pl.ProductLevelOrder,a.SaleDate, a.DocType, a.TransactionStatusID "
         dbUtil.sqlExecute(sqlStr, objCnn)
-        Return (True)
+        Return True
     End Function
 
 #End Region
