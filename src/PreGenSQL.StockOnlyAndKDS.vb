@@ -2,7 +2,6 @@ Imports MySql.Data.MySqlClient
 
 Partial Public Class PreGenSQL
 
-#Region "Section 2 : Create - Drop Procedures in Preparing Data to Report"
     Public Shared Function GenSummary_ProductReport_StockOnly(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySqlConnection, ByVal reportKeyForPrepareData As String, ByVal StartDate As String, ByVal EndDate As String) As Boolean
         'Add new fields for Summary_ProductReport_StockOnly
         Dim blnNeedSaleBFVATField As Boolean = pRoMiSeProgramProperty.ProgramPropertyFunction.GetProgramPropertyValueInDB(dbUtil, objCnn, 9, 1, 5, 0) = 1
@@ -76,35 +75,35 @@ Partial Public Class PreGenSQL
         End If
 
         Dim innerSql As String
-        Dim rcTableJoin As String
+        Dim rcCondition As String
 
         If reportKeyForPrepareData <> "" Then
             innerSql = " INNER JOIN ReportSummaryForReCreateSummary rc ON  rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
-            rcTableJoin = " AND rc.ReCreateKey = '" + pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) + "' AND  rc.ReportTypeID = " + CStr(REPORTTYPE_STOCKDATA) + " "
+            rcCondition = " AND rc.ReCreateKey = '" + pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(reportKeyForPrepareData) + "' AND  rc.ReportTypeID = " + CStr(REPORTTYPE_STOCKDATA) + " "
 
         Else
             innerSql = " "
-            rcTableJoin = " " + OrderWhere
+            rcCondition = " " + OrderWhere
         End If
 
-        Dim strNewBFVAT_selField, strNewBFVAT_fromjoinkey, strNewBFVAT_gbwhfield As String
+        Dim strNewBFVAT_insertField, strNewBFVAT_fromjoinkey, strNewBFVAT_selectField As String
 
         If blnNeedSaleBFVATField Then
             'need Before VAT field
-            strNewBFVAT_selField = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
+            strNewBFVAT_insertField = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
 
             strNewBFVAT_fromjoinkey = " INNER JOIN Export_Sale_OrderDetail sod ON b.TransactionID = sod.TransactionID AND b.ComputerID = sod.ComputerID AND b.OrderDetailID = sod.OrderDetailID"
 
-            strNewBFVAT_gbwhfield = ", Sum(sod.TotalRetailPriceBeforeVAT) as Sale_TotalRetailPriceBeforeVAT, Sum(sod.TotalRetailPriceVAT) as Sale_TotalRetailPriceVAT, " & _
+            strNewBFVAT_selectField = ", Sum(sod.TotalRetailPriceBeforeVAT) as Sale_TotalRetailPriceBeforeVAT, Sum(sod.TotalRetailPriceVAT) as Sale_TotalRetailPriceVAT, " & _
                     " Sum(sod.SalePriceBeforeVAT) as Sale_SalePriceBeforeVAT, Sum(sod.SalePriceVAT) as Sale_SalePriceVAT, " & _
                     " Sum(sod.DiscountPriceBeforeVAT) as Sale_DiscountPriceBeforeVAT, Sum(sod.DiscountPriceVAT) as Sale_DiscountPriceVAT, " & _
                     " Sum(sod.ServiceChargeBeforeVAT) as Sale_ServiceChargeBeforeVAT, Sum(sod.ServiceChargeVAT) as Sale_ServiceChargeVAT "
 
         Else
             'dont need Before VAT value
-            strNewBFVAT_selField = ""
+            strNewBFVAT_insertField = ""
             strNewBFVAT_fromjoinkey = ""
-            strNewBFVAT_gbwhfield = ""
+            strNewBFVAT_selectField = ""
 
         End If
 
@@ -113,7 +112,7 @@ Partial Public Class PreGenSQL
                 "ProductID, ProductCode, ProductName, ProductName1, ProductDesp, ProductDeptName, ProductGroupName, ProductGroupCode, " + _
                 "ProductDeptCode, GroupOrdering, DeptOrdering, SaleMode, SaleModeName, PositionPrefix, PrefixText, Amount, " + _
                 "TotalPrice, TotalRetailPrice, SalePrice, MemberDiscount, StaffDiscount, CouponDiscount, " + _
-                "VoucherDiscount, OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount" + strNewBFVAT_selField + ") SELECT a.SaleDate, a.ShopID, pl.ProductLevelCode As ShopCode, pl.ProductLevelName As ShopName, " + _
+                "VoucherDiscount, OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount" + strNewBFVAT_insertField + ") SELECT a.SaleDate, a.ShopID, pl.ProductLevelCode As ShopCode, pl.ProductLevelName As ShopName, " + _
                 "ld.ProductID As ProductLinkID, a.TransactionStatusID, " + _
                 " b.OtherFoodName, b.OrderStatusID, b.ProductSetType, b.VATType, a.DocType, " + _
                 "p.ProductID, p.ProductCode, p.ProductName, p.ProductName1, p.ProductDesp, " + _
@@ -126,7 +125,7 @@ Partial Public Class PreGenSQL
                 "SUM(c.CouponDiscount) AS CouponDiscount, " + _
                 " SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, " + _
                 " SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount, " + _
-                "SUM(c.PricePromotionDiscount) AS PricePromotionDiscount " + strNewBFVAT_gbwhfield + _
+                "SUM(c.PricePromotionDiscount) AS PricePromotionDiscount " + strNewBFVAT_selectField + _
                 "FROM OrderTransaction a " + _
                 innerSql + _
                 " INNER JOIN OrderDetail b ON a.TransactionID = b.TransactionID AND a.ComputerID = b.ComputerID " + strNewBFVAT_fromjoinkey + _
@@ -139,7 +138,7 @@ Partial Public Class PreGenSQL
                 " LEFT OUTER JOIN OrderProductLinkDetail ld ON b.OrderDetailID = ld.OrderDetailID AND b.TransactionID = ld.TransactionID AND " + _
                 " b.ComputerID = ld.ComputerID LEFT OUTER JOIN ProductLevel pl ON a.ShopID=pl.ProductLevelID" + _
                 " WHERE a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.TransactionStatusID = 11 " + _
-                rcTableJoin + _
+                rcCondition + _
                 " GROUP BY ld.ProductID, a.TransactionStatusID, " + _
                 "b.OtherFoodName, b.OrderStatusID, b.ProductSetType, b.VATType, a.DocType, p.ProductID, " + _
                 " p.ProductCode, p.ProductName, p.ProductName1, " + _
@@ -228,5 +227,4 @@ Partial Public Class PreGenSQL
         Return dbUtil.sqlExecute(SQL, objCnn) <> 0
     End Function
 
-#End Region
 End Class

@@ -34,30 +34,30 @@ Partial Public Class PreGenSQL
         dbUtil.sqlExecute("drop view if exists Summary_TranReport", objCnn)
         Dim fieldExist As Boolean
         fieldExist = IsFieldNameExist(dbUtil, objCnn, "OrderTransaction", "ReceiptProductRetailPrice")
-        Dim ReceiptProductRetailPriceStr As String
         Dim SalePriceStr As String
+        Dim TotalRetailPriceStr As String
         If fieldExist = True Then
-            ReceiptProductRetailPriceStr = "a.ReceiptProductRetailPrice-a.ReceiptDiscount"
-            SalePriceStr = "a.ReceiptProductRetailPrice"
+            SalePriceStr = "a.ReceiptProductRetailPrice-a.ReceiptDiscount"
+            TotalRetailPriceStr = "a.ReceiptProductRetailPrice"
         Else
-            ReceiptProductRetailPriceStr = "a.ReceiptSalePrice-a.ServiceCharge-a.ServiceChargeVAT-a.TransactionExcludeVAT"
-            SalePriceStr = "a.ReceiptSalePrice-a.ServiceCharge-a.ServiceChargeVAT-a.TransactionExcludeVAT+a.ReceiptDiscount"
+            SalePriceStr = "a.ReceiptSalePrice-a.ServiceCharge-a.ServiceChargeVAT-a.TransactionExcludeVAT"
+            TotalRetailPriceStr = "a.ReceiptSalePrice-a.ServiceCharge-a.ServiceChargeVAT-a.TransactionExcludeVAT+a.ReceiptDiscount"
         End If
 
 
-        Dim OtherIncomeStr As String
         Dim OtherIncomeFieldStrForInsert As String
+        Dim OtherIncomeFieldStrForSelect As String
         Dim OtherIncomeFieldStrForCreate As String
-        OtherIncomeStr = ""
         OtherIncomeFieldStrForInsert = ""
+        OtherIncomeFieldStrForSelect = ""
         OtherIncomeFieldStrForCreate = ""
 
         fieldExist = IsTableExist(dbUtil, objCnn, "ordertransactionotherincomedetail")
 
         If fieldExist = True Then
-            OtherIncomeFieldStrForInsert = ",SUM(a.OtherIncome) As OtherIncome,SUM(a.OtherIncomeVAT) As OtherIncomeVAT"
+            OtherIncomeFieldStrForSelect = ",SUM(a.OtherIncome) As OtherIncome,SUM(a.OtherIncomeVAT) As OtherIncomeVAT"
             OtherIncomeFieldStrForCreate = ",OtherIncome decimal(18,4),OtherIncomeVAT decimal(18,4)"
-            OtherIncomeStr = ",OtherIncome, OtherIncomeVAT "
+            OtherIncomeFieldStrForInsert = ",OtherIncome, OtherIncomeVAT "
         End If
 
         Dim objList As DataTable
@@ -128,7 +128,7 @@ Partial Public Class PreGenSQL
 
         Dim SaleTransactionExportLine As String
         Dim SaleTransactionExportTableName As String
-        Dim SaleTransactionExportFieldName As String
+        Dim SaleTransactionExportCondition As String
         Dim tempSaleTransactionExportLine As String
         If IsExportData = True Then
             SaleTransactionExportLine = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT "
@@ -137,26 +137,26 @@ Partial Public Class PreGenSQL
                     " Sum(sod.TotalRetailPriceBeforeVAT - sod.DiscountPriceBeforeVAT) as Sale_SalePriceBeforeVAT, " & _
                     " Sum(sod.TotalRetailPriceVAT - sod.DiscountPriceVAT) as Sale_SalePriceVAT, " & _
                     " Sum(sod.DiscountPriceBeforeVAT) as Sale_DiscountPriceBeforeVAT, Sum(sod.DiscountPriceVAT) as Sale_DiscountPriceVAT "
-            SaleTransactionExportFieldName = " AND a.TransactionID = sod.TransactionID AND a.ComputerID = sod.ComputerID "
+            SaleTransactionExportCondition = " AND a.TransactionID = sod.TransactionID AND a.ComputerID = sod.ComputerID "
         Else
             SaleTransactionExportLine = ""
             SaleTransactionExportTableName = ""
             tempSaleTransactionExportLine = ""
-            SaleTransactionExportFieldName = ""
+            SaleTransactionExportCondition = ""
         End If
 
         sqlStr = "insert into Summary_TranReport(ShopID, ShopCode, ShopName, ShopOrdering, SaleDate, DocType, TransactionStatusID, TotalBill, TotalCustomer, TransactionVATAble, TransactionVAT" & _
                  ", TransactionExcludeVAT, ServiceCharge, ServiceChargeVAT, ReceiptTotalAmount" & _
-                 ", TotalDiscount, SalePrice, TotalRetailPrice" & OtherIncomeStr & ", TransactionExemptVAT" & SaleTransactionExportLine & ") " & _
+                 ", TotalDiscount, SalePrice, TotalRetailPrice" & OtherIncomeFieldStrForInsert & ", TransactionExemptVAT" & SaleTransactionExportLine & ") " & _
                  "select a.ShopID,pl.ProductLevelCode As ShopCode,pl.ProductLevelName As ShopName,pl.ProductLevelOrder As ShopOrdering,a.SaleDate, a.DocType, " & _
                  "a.TransactionStatusID,count(distinct a.TransactionID,a.ComputerID) AS TotalBill,SUM(a.NoCustomer) AS TotalCustomer, " & _
                  "SUM(a.TransactionVATable) AS TransactionVATable,SUM(a.TransactionVAT) AS TransactionVAT,SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT, " & _
                  "SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT,SUM(a.ReceiptTotalAmount) AS ReceiptTotalAmount, " & _
                  "SUM(a.ReceiptDiscount) AS TotalDiscount, " & _
-                 "SUM(" & ReceiptProductRetailPriceStr & ") AS SalePrice," & _
-                 "SUM(" & SalePriceStr & ") As TotalRetailPrice" & OtherIncomeFieldStrForInsert & TransactionExemptVATStr & tempSaleTransactionExportLine & " " & _
+                 "SUM(" & SalePriceStr & ") AS SalePrice," & _
+                 "SUM(" & TotalRetailPriceStr & ") As TotalRetailPrice" & OtherIncomeFieldStrForSelect & TransactionExemptVATStr & tempSaleTransactionExportLine & " " & _
                  "FROM OrderTransaction a ,ProductLevel pl " & ReportTableAdding & SaleTransactionExportTableName & _
-                 " Where a.ShopID=pl.ProductLevelID AND a.ReceiptID>0 " & ReportCriteria & SaleTransactionExportFieldName & " Group By a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,pl.ProductLevelOrder,a.SaleDate, a.DocType, a.TransactionStatusID "
+                 " Where a.ShopID=pl.ProductLevelID AND a.ReceiptID>0 " & ReportCriteria & SaleTransactionExportCondition & " Group By a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,pl.ProductLevelOrder,a.SaleDate, a.DocType, a.TransactionStatusID "
         dbUtil.sqlExecute(sqlStr, objCnn)
         Return True
     End Function
