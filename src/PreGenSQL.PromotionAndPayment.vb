@@ -73,13 +73,13 @@ Partial Public Class PreGenSQL
             tableJoin = " "
             WhereCase = " " & WhereCase
         End If
-        Dim modeFieldForSelect, modeFieldForGroup, modeForOrderTable As String
+        Dim modeFieldForInsert, modeFieldForGroup, modeForOrderTable As String
         If isBySaleMode = True Then
-            modeFieldForSelect = ", SaleMode "
+            modeFieldForInsert = ", SaleMode "
             modeForOrderTable = ", a.SaleMode "
             modeFieldForGroup = ", a.SaleMode "
         Else
-            modeFieldForSelect = " "
+            modeFieldForInsert = " "
             modeForOrderTable = " "
             modeFieldForGroup = " "
         End If
@@ -96,7 +96,7 @@ Partial Public Class PreGenSQL
         " Group By a.ShopID,a.SaleDate,c.PriceGroupID,d.PromotionPriceName, a.TransactionStatusID" & modeFieldForGroup
 
         sqlInsert = "insert into " & reportTableName & "(ShopID, SaleDate, TransactionStatusID, PromotionID, " & _
-        "PromotionName, TotalDiscount,  PriceAfterDiscount, TotalBill" & modeFieldForSelect & ") "
+        "PromotionName, TotalDiscount,  PriceAfterDiscount, TotalBill" & modeFieldForInsert & ") "
         dbUtil.sqlExecute(sqlInsert & sql, objCnn)
 
         Return True
@@ -110,7 +110,7 @@ Partial Public Class PreGenSQL
         Dim WhereCase As String = ""
         Dim sql, sqlInsert As String
         Dim tb As DataTable
-        Dim isAddTotalBillField, isAddPayTypeField As Boolean
+        Dim isFieldExist As Boolean
         Dim reportTypeID As Integer
         Dim reportTableName As String
         If isBySaleMode = False Then
@@ -140,18 +140,18 @@ Partial Public Class PreGenSQL
             End If
         End If
         If tb.Rows.Count <> 0 Then
-            isAddTotalBillField = IsFieldNameExist(dbUtil, objCnn, reportTableName, "TotalBill")
-            If isAddTotalBillField = False Then
+            isFieldExist = IsFieldNameExist(dbUtil, objCnn, reportTableName, "TotalBill")
+            If isFieldExist = False Then
                 dbUtil.sqlExecute("ALTER Table " & reportTableName & " ADD TotalBill int NOT NULL DEFAULT '0'", objCnn)
             End If
-            isAddPayTypeField = IsFieldNameExist(dbUtil, objCnn, reportTableName, "OriginalPayTypeID")
-            If isAddPayTypeField = False Then
+            isFieldExist = IsFieldNameExist(dbUtil, objCnn, reportTableName, "OriginalPayTypeID")
+            If isFieldExist = False Then
                 dbUtil.sqlExecute("ALTER Table " & reportTableName & " ADD OriginalPayTypeID int NOT NULL DEFAULT '0'", objCnn)
                 dbUtil.sqlExecute("ALTER Table " & reportTableName & " ADD OriginalPayTypeName varchar(100) NULL ", objCnn)
                 StartDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(Now.AddYears(-5))
             End If
-            isAddPayTypeField = IsFieldNameExist(dbUtil, objCnn, reportTableName, "IsFromEDC")
-            If isAddPayTypeField = False Then
+            isFieldExist = IsFieldNameExist(dbUtil, objCnn, reportTableName, "IsFromEDC")
+            If isFieldExist = False Then
                 dbUtil.sqlExecute("ALTER Table " & reportTableName & " ADD IsFromEDC int NOT NULL DEFAULT '0'", objCnn)
                 StartDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(Now.AddYears(-10))
             End If
@@ -186,13 +186,13 @@ Partial Public Class PreGenSQL
             tableJoin = " "
             WhereCase = " " & WhereCase
         End If
-        Dim modeFieldForSelect, modeFieldForGroup, modeForOrderTable As String
+        Dim modeFieldForInsert, modeFieldForGroup, modeForOrderTable As String
         If isBySaleMode = True Then
-            modeFieldForSelect = ", SaleMode "
+            modeFieldForInsert = ", SaleMode "
             modeForOrderTable = ", a.SaleMode "
             modeFieldForGroup = ", a.SaleMode "
         Else
-            modeFieldForSelect = ""
+            modeFieldForInsert = ""
             modeForOrderTable = ""
             modeFieldForGroup = ""
         End If
@@ -239,7 +239,7 @@ Partial Public Class PreGenSQL
                 " Group By c.TypeID,c.PayType,IsSale, IsVAT, IsOtherReceipt,a.ShopID,a.SaleDate,a.DocType,b.IsFromEDC" & modeFieldForGroup
             End If
             sqlInsert = "Insert into " & reportTableName & "(ShopID, SaleDate, PayTypeID, PayTypeName, TotalPay, TotalPayDiscount, TotalVAT, TotalBill, " & _
-            "IsSale, IsVAT, IsOtherReceipt, DocType, IsFromEDC" & modeFieldForSelect & ") "
+            "IsSale, IsVAT, IsOtherReceipt, DocType, IsFromEDC" & modeFieldForInsert & ") "
             dbUtil.sqlExecute(sqlInsert & sql, objCnn)
         Else
             sql = "Select a.ShopID,a.SaleDate,c.TypeID as PayTypeID,c.PayType AS PayTypeName, " & _
@@ -255,7 +255,7 @@ Partial Public Class PreGenSQL
             " a.TransactionStatusID IN (2,11,5,8,12,13) " & WhereCase & _
             " Group By c.TypeID,c.PayType, d.TypeID, d.PayType, c.IsSale, c.IsVAT, IsOtherReceipt,a.ShopID,a.SaleDate,a.DocType,b.IsFromEDC " & modeFieldForGroup
             sqlInsert = "Insert into " & reportTableName & "(ShopID, SaleDate, PayTypeID, PayTypeName, OriginalPayTypeID, OriginalPayTypeName, TotalPay, TotalPayDiscount, TotalVAT, TotalBill, " & _
-            "IsSale, IsVAT, IsOtherReceipt, DocType, IsFromEDC" & modeFieldForSelect & ") "
+            "IsSale, IsVAT, IsOtherReceipt, DocType, IsFromEDC" & modeFieldForInsert & ") "
             dbUtil.sqlExecute(sqlInsert & sql, objCnn)
         End If
         Return True

@@ -18,17 +18,17 @@ Partial Public Class PreGenSQL
         Dim dt As DataTable
         Dim strSaleDateCon As String = ""
         Dim strInnerReCreateCon As String = "" 'ReCreate[Key]
-        Dim strDummyTransTableCon As String = "" 'ReCreate[Key]
-        Dim productNameForReportMinus As String = "p." & GetProductNameForReport(dbUtil, objCnn, 1)
+        Dim strReCreateCon As String = "" 'ReCreate[Key]
+        Dim productNameForReport As String = "p." & GetProductNameForReport(dbUtil, objCnn, 1)
         ' Sale mode 1 keeps the plain product name. Other modes add PrefixText before the name
         ' when PositionPrefix is 0 and after it otherwise. For example, prefix "TA-" with "Tea"
         ' gives "TA-Tea" at position 0 and "TeaTA-" at any other position.
-        Dim sqlInnerJoinTableProductName As String = "IF(b.SaleMode = 1," & productNameForReportMinus & ",IF(sm.PositionPrefix=0,CONCAT(sm.PrefixText," & productNameForReportMinus & "),CONCAT(" & productNameForReportMinus & ",sm.PrefixText))) As ProductName "
+        Dim sqlInnerJoinTableProductName As String = "IF(b.SaleMode = 1," & productNameForReport & ",IF(sm.PositionPrefix=0,CONCAT(sm.PrefixText," & productNameForReport & "),CONCAT(" & productNameForReport & ",sm.PrefixText))) As ProductName "
         ' A stored value of 1 turns on the before-VAT and VAT export columns for both inserts.
         Dim bIsExportSaleTransaction As Boolean = pRoMiSeProgramProperty.ProgramPropertyFunction.GetProgramPropertyValueInDB(dbUtil, objCnn, 9, 1, 5, 0) = 1
         Dim strExportTableToSelectSaleData As String = ""
+        Dim strExportFieldToInsertSaleData As String = ""
         Dim strExportFieldToSelectSaleData As String = ""
-        Dim strExportTableUnionSelectSaleData As String = ""
         Dim strTableId As String = ""
         Dim intId As Integer
         ' The time parts are joined without separators to form a suffix for this run's scratch
@@ -201,13 +201,13 @@ Partial Public Class PreGenSQL
             sql = "Delete a From Summary_ProductReportAll a" & " Where 0=0 " & strSaleDateCon
             dbUtil.sqlExecute(sql, objCnn)
         End If
-        'create dummy tranxtype
+        'join the shop-days queued under the key, or filter by date
         If reportKeyForPrepareData <> "" Then
             strInnerReCreateCon = " INNER JOIN ReportSummaryForReCreateSummary rc ON rc.ShopID = a.ShopID AND rc.SaleDate = a.SaleDate "
-            strDummyTransTableCon = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & REPORTTYPE_SUMMARYDATA & " "
+            strReCreateCon = " AND rc.ReCreateKey = '" & ReplaceSuitableStringForSQL(reportKeyForPrepareData) & "' AND  rc.ReportTypeID = " & REPORTTYPE_SUMMARYDATA & " "
         Else
             strInnerReCreateCon = " "
-            strDummyTransTableCon = " " & strSaleDateCon
+            strReCreateCon = " " & strSaleDateCon
         End If
 
         'create dummy groupordering
@@ -224,16 +224,16 @@ Partial Public Class PreGenSQL
         If bIsExportSaleTransaction = True Then
             ' These sums come from the joined Export_Sale_OrderDetail rows. They fill the eight
             ' Sale_ columns listed in the same order.
-            strExportFieldToSelectSaleData = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
+            strExportFieldToInsertSaleData = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
             strExportTableToSelectSaleData = " INNER JOIN Export_Sale_OrderDetail sod ON b.TransactionID = sod.TransactionID AND b.ComputerID = sod.ComputerID AND b.OrderDetailID = sod.OrderDetailID"
-            strExportTableUnionSelectSaleData = ", Sum(sod.TotalRetailPriceBeforeVAT) as Sale_TotalRetailPriceBeforeVAT, Sum(sod.TotalRetailPriceVAT) as Sale_TotalRetailPriceVAT, " & _
+            strExportFieldToSelectSaleData = ", Sum(sod.TotalRetailPriceBeforeVAT) as Sale_TotalRetailPriceBeforeVAT, Sum(sod.TotalRetailPriceVAT) as Sale_TotalRetailPriceVAT, " & _
                  " Sum(sod.SalePriceBeforeVAT) as Sale_SalePriceBeforeVAT, Sum(sod.SalePriceVAT) as Sale_SalePriceVAT, " & _
                  " Sum(sod.DiscountPriceBeforeVAT) as Sale_DiscountPriceBeforeVAT, Sum(sod.DiscountPriceVAT) as Sale_DiscountPriceVAT, " & _
                  " Sum(sod.ServiceChargeBeforeVAT) as Sale_ServiceChargeBeforeVAT, Sum(sod.ServiceChargeVAT) as Sale_ServiceChargeVAT "
         Else
-            strExportFieldToSelectSaleData = ""
+            strExportFieldToInsertSaleData = ""
             strExportTableToSelectSaleData = ""
-            strExportTableUnionSelectSaleData = ""
+            strExportFieldToSelectSaleData = ""
         End If
 
         ' Only orders with ReceiptID > 0 and TransactionStatusID 2 or 11 are counted, and
@@ -243,13 +243,13 @@ Partial Public Class PreGenSQL
         ' other negative type.
         sql = "Insert INTO Summary_ProductReport" & _
              "(SaleDate, ShopID, ShopCode, ShopName, ProductLinkID, TransactionStatusID, OtherFoodName, OrderStatusID, ProductSetType, VATType, VATPercent, Doctype, ProductID, ProductCode, ProductName, ProductDeptName, ProductGroupName, ProductGroupCode, ProductDeptCode, GroupOrdering, DeptOrdering, SaleMode, SaleModeName, PositionPrefix, PrefixText, Amount, TotalPrice, TotalRetailPrice, SalePrice, MemberDiscount, StaffDiscount, CouponDiscount, VoucherDiscount, OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount" & _
-             strExportFieldToSelectSaleData & _
+             strExportFieldToInsertSaleData & _
              ") " & _
              "SELECT a.SaleDate,a.ShopID,pl.ProductLevelCode As ShopCode,pl.ProductLevelName As ShopName,ld.ProductID As ProductLinkID,a.TransactionStatusID," & _
              " b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType,a.VATPercent, a.DocType, p.ProductID, p.ProductCode," & _
              sqlInnerJoinTableProductName & ", pd.ProductDeptName, pg.ProductGroupName, pg.ProductGroupCode, pd.ProductDeptCode, g1.GroupOrdering, d1.DeptOrdering, b.SaleMode, sm.SaleModeName, sm.PositionPrefix, sm.PrefixText, SUM(b.Amount) AS Amount," & _
              "SUM(c.TotalPrice) AS TotalPrice,SUM(IF(b.ProductSetType>=0,c.TotalRetailPrice,IF(b.ProductSetType=-4,c.SalePrice,0))) AS TotalRetailPrice, SUM(c.SalePrice) AS SalePrice," & _
-             " SUM(c.MemberDiscount) AS MemberDiscount, SUM(c.StaffDiscount) AS StaffDiscount, SUM(c.CouponDiscount) AS CouponDiscount, SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(c.PricePromotionDiscount) AS PricePromotionDiscount " & strExportTableUnionSelectSaleData & _
+             " SUM(c.MemberDiscount) AS MemberDiscount, SUM(c.StaffDiscount) AS StaffDiscount, SUM(c.CouponDiscount) AS CouponDiscount, SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(c.PricePromotionDiscount) AS PricePromotionDiscount " & strExportFieldToSelectSaleData & _
              "FROM ordertransaction  a " & strInnerReCreateCon & " inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID " & strExportTableToSelectSaleData & _
              " inner join orderdiscountdetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID " & _
              " left outer join Products p ON b.ProductID=p.ProductID" & _
@@ -260,7 +260,7 @@ Partial Public Class PreGenSQL
              " left outer join SaleMode sm ON b.SaleMode=sm.SaleModeID " & _
              " left outer join OrderProductLinkDetail ld ON b.OrderDetailID=ld.OrderDetailID AND b.TransactionID=ld.TransactionID AND b.ComputerID=ld.ComputerID " & _
              " left outer join ProductLevel pl ON a.ShopID=pl.ProductLevelID" & _
-             " WHERE a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.TransactionStatusID IN (2,11) " & strDummyTransTableCon & " GROUP BY ld.ProductID,a.TransactionStatusID, b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType,a.VATPercent, a.DocType, p.ProductID, p.ProductCode,p.ProductName, " & _
+             " WHERE a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.TransactionStatusID IN (2,11) " & strReCreateCon & " GROUP BY ld.ProductID,a.TransactionStatusID, b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType,a.VATPercent, a.DocType, p.ProductID, p.ProductCode,p.ProductName, " & _
              " pd.ProductDeptName, pg.ProductGroupName, pg.ProductGroupCode, pd.ProductDeptCode, b.SaleMode, sm.SaleModeName, sm.PositionPrefix, sm.PrefixText, " & _
              " a.SaleDate, a.ShopID, pl.ProductLevelCode, pl.ProductLevelName "
         dbUtil.sqlExecute(sql, objCnn)
@@ -269,11 +269,11 @@ Partial Public Class PreGenSQL
         ' The second insert sums the Sale_ columns already stored in Summary_ProductReport. It
         ' does not need the export table join.
         If bIsExportSaleTransaction = True Then
-            strExportFieldToSelectSaleData = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
-            strExportTableUnionSelectSaleData = ", Sum(Sale_TotalRetailPriceBeforeVAT), Sum(Sale_TotalRetailPriceVAT), Sum(Sale_SalePriceBeforeVAT), Sum(Sale_SalePriceVAT), Sum(Sale_DiscountPriceBeforeVAT), Sum(Sale_DiscountPriceVAT), Sum(Sale_ServiceChargeBeforeVAT), Sum(Sale_ServiceChargeVAT) "
+            strExportFieldToInsertSaleData = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
+            strExportFieldToSelectSaleData = ", Sum(Sale_TotalRetailPriceBeforeVAT), Sum(Sale_TotalRetailPriceVAT), Sum(Sale_SalePriceBeforeVAT), Sum(Sale_SalePriceVAT), Sum(Sale_DiscountPriceBeforeVAT), Sum(Sale_DiscountPriceVAT), Sum(Sale_ServiceChargeBeforeVAT), Sum(Sale_ServiceChargeVAT) "
         Else
+            strExportFieldToInsertSaleData = ""
             strExportFieldToSelectSaleData = ""
-            strExportTableUnionSelectSaleData = ""
         End If
 
         'insert data summary product all
@@ -283,7 +283,7 @@ Partial Public Class PreGenSQL
              " ProductDeptName, ProductGroupName, ProductGroupCode, ProductDeptCode, GroupOrdering, DeptOrdering, " & _
              " SaleMode, SaleModeName, PositionPrefix, PrefixText, Amount, TotalPrice, TotalRetailPrice, " & _
              " SalePrice, MemberDiscount, StaffDiscount, CouponDiscount, VoucherDiscount, OtherPercentDiscount, " & _
-             " EachProductOtherDiscount, PricePromotionDiscount" & strExportFieldToSelectSaleData & _
+             " EachProductOtherDiscount, PricePromotionDiscount" & strExportFieldToInsertSaleData & _
              ") select SaleDate, ProductLinkID, TransactionStatusID, OtherFoodName, OrderStatusID, ProductSetType, " & _
              "VATType, VATPercent, DocType, ProductID, ProductCode, " & _
              " ProductName, ProductDeptName, ProductGroupName, ProductGroupCode,ProductDeptCode,GroupOrdering,DeptOrdering,SaleMode,SaleModeName,PositionPrefix, " & _
@@ -292,8 +292,8 @@ Partial Public Class PreGenSQL
              " SUM(StaffDiscount) AS StaffDiscount, SUM(CouponDiscount) AS CouponDiscount, " & _
              "SUM(VoucherDiscount) AS VoucherDiscount, " & _
              " SUM(OtherPercentDiscount) AS OtherPercentDiscount, SUM(EachProductOtherDiscount) AS EachProductOtherDiscount, " & _
-             " SUM(PricePromotionDiscount) AS PricePromotionDiscount " & strExportTableUnionSelectSaleData & _
-             " From Summary_ProductReport a Where 0=0 " & If(reportKeyForPrepareData <> "", " AND a.SaleDate IN (Select rc.SaleDate From ReportSummaryForReCreateSummary rc Where 1=1 " & strDummyTransTableCon & ")", strSaleDateCon) & _
+             " SUM(PricePromotionDiscount) AS PricePromotionDiscount " & strExportFieldToSelectSaleData & _
+             " From Summary_ProductReport a Where 0=0 " & If(reportKeyForPrepareData <> "", " AND a.SaleDate IN (Select rc.SaleDate From ReportSummaryForReCreateSummary rc Where 1=1 " & strReCreateCon & ")", strSaleDateCon) & _
              " Group By SaleDate, ProductLinkID, TransactionStatusID, OtherFoodName, OrderStatusID, ProductSetType, VATType, VATPercent, DocType, ProductID, " & _
              " ProductCode, ProductName, ProductDeptName, ProductGroupName, ProductGroupCode,ProductDeptCode,GroupOrdering,DeptOrdering,SaleMode, " & _
              " SaleModeName,PositionPrefix,PrefixText"
