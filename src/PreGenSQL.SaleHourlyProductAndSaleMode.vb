@@ -12,7 +12,7 @@ Partial Public Class PreGenSQL
         Dim sCriteria As String
         Dim strSQL As String
         Dim xDate As Date
-        Dim dtTechDateList As DataTable
+        Dim dtSaleDateList As DataTable
         'this part is for summary_saleHourlyProduct
         dbUtil.sqlExecute("drop view if exists Summary_SaleHourlyProduct", objCnn)
 
@@ -132,9 +132,9 @@ Partial Public Class PreGenSQL
             strSQL = "Select Distinct SaleDate From OrderTransaction a Where 0=0 " & sCriteria
         End If
 
-        dtTechDateList = dbUtil.List(strSQL, objCnn)
-        For i As Integer = 0 To dtTechDateList.Rows.Count - 1
-            xDate = dtTechDateList.Rows(i).Item("SaleDate")
+        dtSaleDateList = dbUtil.List(strSQL, objCnn)
+        For i As Integer = 0 To dtSaleDateList.Rows.Count - 1
+            xDate = dtSaleDateList.Rows(i).Item("SaleDate")
             Dim SaleDate As String
             SaleDate = FormatDateForMySQL(xDate)
             strSQL = "INSERT INTO Summary_SaleHourlyProduct" & _
@@ -256,11 +256,11 @@ Partial Public Class PreGenSQL
             strForReCreateSummary = " " & sCriteria
         End If
 
-        Dim strJoinTransactionExemptVAT As String = ""
+        Dim strFieldExemptVAT As String = ""
         If POSDBSQLFront.POSUtilSQL.IsFieldNameExist(dbUtil, objCnn, "OrderTransaction", "TransactionExemptVAT") Then
-            strJoinTransactionExemptVAT = strJoinTransactionExemptVAT & ", Sum(a.TransactionExemptVAT) as TransactionExemptVAT "
+            strFieldExemptVAT = strFieldExemptVAT & ", Sum(a.TransactionExemptVAT) as TransactionExemptVAT "
         Else
-            strJoinTransactionExemptVAT = strJoinTransactionExemptVAT & ", 0 as TransactionExemptVAT "
+            strFieldExemptVAT = strFieldExemptVAT & ", 0 as TransactionExemptVAT "
         End If
 
         strSQL = "INSERT INTO Summary_TranSaleModeReport" & _
@@ -275,7 +275,7 @@ Partial Public Class PreGenSQL
                  " SUM(a.ServiceCharge) AS ServiceCharge, SUM(a.ServiceChargeVAT) AS ServiceChargeVAT, SUM(a.ReceiptTotalAmount) AS ReceiptTotalAmount, " & _
                  " SUM(a.ReceiptDiscount) AS TotalDiscount, SUM(a.ReceiptProductRetailPrice-a.ReceiptDiscount) AS SalePrice, " & _
                  " SUM(a.ReceiptProductRetailPrice) As TotalRetailPrice, SUM(a.OtherIncome) As OtherIncome, " & _
-                 " SUM(a.OtherIncomeVAT) As OtherIncomeVAT " & strJoinTransactionExemptVAT & _
+                 " SUM(a.OtherIncomeVAT) As OtherIncomeVAT " & strFieldExemptVAT & _
                  "FROM OrderTransaction a " & _
                  strJoinTableForReCreateSummary & _
                  " LEFT OUTER JOIN ProductLevel pl ON a.ShopID = pl.ProductLevelID " & _

@@ -39,11 +39,11 @@ Partial Public Class PreGenSQL
             StartDate = "" : EndDate = ""
         End If
         'check if field exist or not
-        Dim isHasServiceChargeField As Boolean = POSDBSQLFront.POSUtilSQL.IsFieldNameExist(dbutil, objCnn, "Summary_ProductReport_CombineSaleNonSale", "Sale_SalePriceBeforeVAT")
+        Dim isBeforeVATFieldExist As Boolean = POSDBSQLFront.POSUtilSQL.IsFieldNameExist(dbutil, objCnn, "Summary_ProductReport_CombineSaleNonSale", "Sale_SalePriceBeforeVAT")
         ' Only Sale_SalePriceBeforeVAT is checked, and its presence is taken to mean all eight
         ' columns exist. They are NOT NULL DEFAULT 0, so older rows and inserts that omit them
         ' read as 0.
-        If isHasServiceChargeField = False Then
+        If isBeforeVATFieldExist = False Then
             dbutil.sqlExecute("ALTER Table Summary_ProductReport_CombineSaleNonSale ADD Sale_TotalRetailPriceBeforeVAT decimal(20,4) NOT NULL DEFAULT '0'", objCnn)
             dbutil.sqlExecute("ALTER Table Summary_ProductReport_CombineSaleNonSale ADD Sale_TotalRetailPriceVAT decimal(20,4) NOT NULL DEFAULT '0' ", objCnn)
             dbutil.sqlExecute("ALTER Table Summary_ProductReport_CombineSaleNonSale ADD Sale_SalePriceBeforeVAT decimal(20,4) NOT NULL DEFAULT '0'", objCnn)
@@ -97,17 +97,17 @@ Partial Public Class PreGenSQL
         End If
 
 
-        Dim isCalTaxStr, isCalTaxStr2 As String
+        Dim vatInsertFieldStr, vatSelectFieldStr As String
         Dim insertStr, SelectStr As String
         ' Both strings must list the eight VAT columns in the same order, since insertStr and
         ' SelectStr are matched by position.
         If isExportSaleTransaction = True Then
-            isCalTaxStr = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, " & _
+            vatInsertFieldStr = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, " & _
                           "Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
-            isCalTaxStr2 = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, " & _
+            vatSelectFieldStr = ", Sale_TotalRetailPriceBeforeVAT, Sale_TotalRetailPriceVAT, Sale_SalePriceBeforeVAT, Sale_SalePriceVAT, " & _
                            "Sale_DiscountPriceBeforeVAT, Sale_DiscountPriceVAT, Sale_ServiceChargeBeforeVAT, Sale_ServiceChargeVAT "
         Else
-            isCalTaxStr = "" : isCalTaxStr2 = ""
+            vatInsertFieldStr = "" : vatSelectFieldStr = ""
         End If
 
         'Add Product have transaction
@@ -117,7 +117,7 @@ Partial Public Class PreGenSQL
                     "SaleModeName, PositionPrefix, PrefixText, Amount, TotalPrice, TotalRetailPrice, SalePrice, " & _
                     "MemberDiscount, StaffDiscount, CouponDiscount, VoucherDiscount, " & _
                     "OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount" & _
-                    isCalTaxStr & ") "
+                    vatInsertFieldStr & ") "
         ' INSERT ... SELECT pairs columns by position, not name. A column added here must be added
         ' to insertStr at the same place.
         SelectStr = "Select a.SaleDate, a.ShopID, ShopCode, ShopName, ProductLinkID, TransactionStatusID, OtherFoodName, " & _
@@ -126,7 +126,7 @@ Partial Public Class PreGenSQL
                         " SaleModeName, PositionPrefix, PrefixText, " & _
                         " Amount, totalPrice, TotalRetailPrice, SalePrice, MemberDiscount, StaffDiscount, CouponDiscount, VoucherDiscount, " & _
                         " OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount " & _
-                        isCalTaxStr2
+                        vatSelectFieldStr
         ' The leading 0=0 lets every later filter begin with AND. Rows of stock-only transactions
         ' (TransactionStatusID 11) are not copied; they come from Summary_ProductReport_StockOnly.
         SqlStr = insertStr & _
@@ -142,14 +142,14 @@ Partial Public Class PreGenSQL
                     "SaleModeName, PositionPrefix, PrefixText, Amount, TotalPrice, TotalRetailPrice, SalePrice, " & _
                     "MemberDiscount, StaffDiscount, CouponDiscount, VoucherDiscount, " & _
                     "OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount" & _
-                    isCalTaxStr & ") " & _
+                    vatInsertFieldStr & ") " & _
                    "Select a.SaleDate, a.ShopID, ShopCode, ShopName, ProductLinkID, TransactionStatusID, OtherFoodName, " & _
                         " OrderStatusID, ProductSetType, VATType, DocType, ProductID, ProductCode, " & _
                         " ProductName, ProductDeptName, ProductGroupName, ProductGroupCode, ProductDeptCode, GroupOrdering, DeptOrdering, SaleMode, " & _
                         " SaleModeName, PositionPrefix, PrefixText, " & _
                         " Amount, totalPrice, TotalRetailPrice, SalePrice, MemberDiscount, StaffDiscount, CouponDiscount, VoucherDiscount, " & _
                         " OtherPercentDiscount, EachProductOtherDiscount, PricePromotionDiscount " & _
-                        isCalTaxStr2 & _
+                        vatSelectFieldStr & _
                  "From Summary_ProductReport_StockOnly a " & reCreateJoinStr & _
                  "Where 0=0 " & whereStr
         ' Stock items come from Summary_ProductReport_StockOnly, using the same column list and

@@ -14,7 +14,7 @@ Partial Public Class PreGenSQL
         Dim wher As String
         Dim Sqlt As String
         Dim sqlvs As String
-        Dim isExistDepositTransactionHistoryPayDetailTb As Boolean
+        Dim isDepositSessionIDExist As Boolean
         Dim db1 As DataTable
         Dim directReportForConvertPayType As Integer = 0
         Dim joinCondition As String
@@ -97,9 +97,9 @@ Partial Public Class PreGenSQL
             " where a.SessionID=c.SessionID AND a.ComputerID=c.ComputerID AND a.TransactionStatusID=2 " & wher & " group by a.SessionID,a.ComputerID"
 
         '-------------------------------------------------------------------------------------------
-        isExistDepositTransactionHistoryPayDetailTb = IsFieldNameExist(dbUtil, objCnn, "DepositTransaction", "SessionID")
+        isDepositSessionIDExist = IsFieldNameExist(dbUtil, objCnn, "DepositTransaction", "SessionID")
 
-        If isExistDepositTransactionHistoryPayDetailTb = True Then
+        If isDepositSessionIDExist = True Then
             sqlvs = "select a.SessionID,a.CloseComputerID As ComputerID,SUM(b.Amount) AS TotalDeposit " & _
             "   From DepositTransaction a INNER JOIN Session c INNER JOIN PayDetail b " & joinRCTb & " " & _
             "  Where a.SessionID=c.SessionID AND a.CloseComputerID=c.ComputerID AND a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND " & _
@@ -141,7 +141,7 @@ Partial Public Class PreGenSQL
         Dim whScan As String
         Dim joinRCTb As String
         Dim wher As String
-        Dim ifExistTotalPriceFd As Boolean
+        Dim isFieldExist As Boolean
 
         Dim db1 As DataTable
 
@@ -160,12 +160,12 @@ Partial Public Class PreGenSQL
             dbUtil.sqlExecute("ALTER Table Export_Sales_Final Engine = 'INNODB'", objCnn)
         End If
 
-        ifExistTotalPriceFd = IsFieldNameExist(dbUtil, objCnn, "Export_Sales_Final", "PriceAfterDiscount")
+        isFieldExist = IsFieldNameExist(dbUtil, objCnn, "Export_Sales_Final", "PriceAfterDiscount")
 
-        If ifExistTotalPriceFd = False Then
-            ifExistTotalPriceFd = IsFieldNameExist(dbUtil, objCnn, "Export_Sales_Final", "TotalPrice")
+        If isFieldExist = False Then
+            isFieldExist = IsFieldNameExist(dbUtil, objCnn, "Export_Sales_Final", "TotalPrice")
 
-            If ifExistTotalPriceFd = True Then
+            If isFieldExist = True Then
                 dbUtil.sqlExecute("ALTER TABLE Export_Sales_Final CHANGE TotalPrice PriceBeforeDiscount decimal(18,4) NOT NULL Default '0'", objCnn)
             Else
                 dbUtil.sqlExecute("ALTER TABLE Export_Sales_Final ADD PriceBeforeDiscount decimal(18,4) NOT NULL Default '0' After NAME", objCnn)
