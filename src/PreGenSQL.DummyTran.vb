@@ -149,7 +149,7 @@ Partial Public Class PreGenSQL
             ' SaleDate and ShopID columns. The date range is not used in this path.
             If reportKeyForPrepareData <> "" Then
                 DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", "DummyTran")
-            Else '' for report criteria that it can't be Grant ReCreation and user need to check only for some days only.            
+            Else
                 ' The delete takes the same range as the copy below, either bound open.
                 sqlScript = "Delete From DummyTran Where 1=1 " & condStr
                 dbUtil.sqlExecute(sqlScript, objCnn)
@@ -173,7 +173,7 @@ Partial Public Class PreGenSQL
             End If
 
 
-            ' Copy Original Data to destination Table Dector data date by condStr
+            ' Copy the source rows of the key or of the range to the destination table
             Dim vatField As String = ""
             ' Source databases without this column load 0, so the INSERT column list stays the
             ' same either way.
@@ -317,7 +317,7 @@ Partial Public Class PreGenSQL
             ' clear target data
             If reportKeyForPrepareData <> "" Then
                 DeleteDataInPreGenSummaryTableFromReportKey(dbUtil, objCnn, reportKeyForPrepareData, REPORTTYPE_DUMMTRANSANDPAYMENTDATA, "SaleDate", "ShopID", "DummyTranPayment")
-            Else '' for report criteria that it can't be Grant ReCreation and user need to check only for some days only.            
+            Else
                 ' Same delete rule as for DummyTran: the range of the copy below.
                 sqlScript = "Delete From DummyTranPayment Where 1=1 " & condStr
                 dbUtil.sqlExecute(sqlScript, objCnn)
@@ -337,7 +337,7 @@ Partial Public Class PreGenSQL
                 whereCond = " " & condStr
             End If
 
-            ' Copy Original Data to destination Table Dector data date by condStr
+            ' Copy the source rows of the key or of the range to the destination table
             vatField = ""
             If IsFieldNameExist(dbUtil, objCnn, "OrderTransaction", "TransactionExemptVAT") = True Then
                 vatField = vatField & ", a.TransactionExemptVAT as TransactionExemptVAT "

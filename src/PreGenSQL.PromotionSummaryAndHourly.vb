@@ -64,7 +64,7 @@ Partial Public Class PreGenSQL
         strOrderTable = "PromotionDiscountSummaryByOrder" & Format(Now, "ddMMyyyHHmm")
         dbUtil.sqlExecute("Drop Temporary TABLE if exists " & strOrderTable, objCnn)
 
-        ' 1. Take data from order and transfer 2 PreGenTable, a temporary table of this connection alone
+        ' 1. Order lines with a promotion discount go to a temporary table of this connection alone
         strSQL = "create temporary table if not exists " & strOrderTable & _
                         "(ShopID int, SaleDate datetime, " & _
                         "PriceGroupID int, ProductID int, Amount decimal(18,4), PricePerUnit decimal(18,4), " & _
@@ -90,7 +90,7 @@ Partial Public Class PreGenSQL
 
         dbUtil.sqlExecute(strSQL, objCnn)
 
-        ' 2. Take data from OrderDetail MM and transfer to PreGenTable
+        ' 2. The temporary table is summed per product into Summary_PromotionDiscountSummary
         strSQL = "select a.ShopID,a.SaleDate, a.PriceGroupID, a.ProductID, p.ProductCode, p.ProductName, Sum(a.Amount) as Amount,  a.PricePerUnit, Sum(a.DiscountPrice) as DiscountPrice,  " & _
                     "SUM(IF(e.TotalCoupon is NULL,0,e.TotalCoupon))/ Count(*) as TotalCoupon, a.ProductSetType " & _
                     "From " & strOrderTable & " a left outer join promotionpricegroup d ON a.pricegroupid=d.pricegroupid " & _
@@ -244,7 +244,7 @@ Partial Public Class PreGenSQL
         End If
         Dim strJoin As String
         Dim strWhereRecreate As String
-        Dim strFieldExemptVAT1 As String
+        Dim strFieldExemptVAT As String
 
         If reportKeyForPrepareData <> "" Then
             strJoin = " INNER JOIN ReportSummaryForReCreateSummary rc ON " & _
@@ -256,12 +256,12 @@ Partial Public Class PreGenSQL
             strWhereRecreate = " " & strWhere
         End If
 
-        strFieldExemptVAT1 = ""
+        strFieldExemptVAT = ""
         If POSDBSQLFront.POSUtilSQL.IsFieldNameExist(dbutil, objCnn, "OrderTransaction", "TransactionExemptVAT") = True Then
-            strFieldExemptVAT1 = strFieldExemptVAT1 & _
+            strFieldExemptVAT = strFieldExemptVAT & _
                     ", Sum(a.TransactionExemptVAT) as TransactionExemptVAT "
         Else
-            strFieldExemptVAT1 = strFieldExemptVAT1 & ", 0 as TransactionExemptVAT "
+            strFieldExemptVAT = strFieldExemptVAT & ", 0 as TransactionExemptVAT "
         End If
         Dim hourField As String
         Dim hourTable As String
@@ -280,7 +280,7 @@ Partial Public Class PreGenSQL
                     ",a.ShopID,a.SaleDate,a.DocType,count(distinct a.TransactionID,a.ComputerID) AS TotalBill, SUM(a.NoCustomer) AS TotalCustomer,SUM(a.TransactionVATable) AS TransactionVATable," & _
                     "SUM(a.TransactionVAT) AS TransactionVAT, SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT," & _
                     "SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT,SUM(a.ReceiptTotalAmount) AS Amount,SUM(a.ReceiptDiscount) AS TotalDiscount, SUM(" & ReceiptSalePriceExcludeVAT & ") AS SalePrice, " & _
-                    "SUM(" & ReceiptProductRetailPrice & ") As TotalRetailPrice, Sum(ReceiptPayPrice) as ReceiptPayPrice " & strFieldOtherIncome & strFieldExemptVAT1 & " " & _
+                    "SUM(" & ReceiptProductRetailPrice & ") As TotalRetailPrice, Sum(ReceiptPayPrice) as ReceiptPayPrice " & strFieldOtherIncome & strFieldExemptVAT & " " & _
                     "FROM OrderTransaction a " & strJoin & _
                     " Where a.TransactionStatusID IN (2,11) AND a.ReceiptID>0 " & _
                     strWhereRecreate & _

@@ -197,10 +197,10 @@ Partial Public Class PreGenSQL
 
     Public Shared Function InsertDataToReportSummaryCreateDate(ByVal dbUtil As CDBUtil, objCnn As MySqlConnection, ByVal reportType() As Integer, ByVal shopID() As Integer, ByVal startDate As Date, ByVal endDate As Date) As String
         Dim reCreateKey As String = CreateNewGUID()
-        Dim strStock As String
+        Dim strValues As String
         Dim sqlInsert As String
         Dim strDate As String
-        Dim strInserDate As String = FormatDateForMySQL(Now)
+        Dim strInsertDate As String = FormatDateForMySQL(Now)
         Dim dtCurDate As Date = startDate
         Dim sbValue As New StringBuilder
         Dim shopIndex As Integer
@@ -211,13 +211,13 @@ Partial Public Class PreGenSQL
 
             For shopIndex = 0 To shopID.Length - 1
                 For index = 0 To reportType.Length - 1
-                    sbValue.Append("('" & ReplaceSuitableStringForSQL(reCreateKey) & "', " & reportType(index) & ", " & shopID(shopIndex) & ", " & strDate & ", " & strInserDate & "), ")
+                    sbValue.Append("('" & ReplaceSuitableStringForSQL(reCreateKey) & "', " & reportType(index) & ", " & shopID(shopIndex) & ", " & strDate & ", " & strInsertDate & "), ")
                 Next
             Next
 
-            strStock = sbValue.ToString
-            If strStock <> "" Then
-                sqlInsert = "Insert INTO ReportSummaryForReCreateSummary(ReCreateKey, ReportTypeID, ShopID, SaleDate, InsertDateTime) VALUE " & Mid(strStock, 1, Len(strStock) - 2)
+            strValues = sbValue.ToString
+            If strValues <> "" Then
+                sqlInsert = "Insert INTO ReportSummaryForReCreateSummary(ReCreateKey, ReportTypeID, ShopID, SaleDate, InsertDateTime) VALUE " & Mid(strValues, 1, Len(strValues) - 2)
                 dbUtil.sqlExecute(sqlInsert, objCnn)
             End If
             sbValue.Clear()
